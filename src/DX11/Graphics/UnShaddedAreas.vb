@@ -67,6 +67,14 @@ Namespace DX11.Graphics
                 m_IndexCount = Value
             End Set
         End Property
+        ''' <summary>
+        ''' How Render has the vertices drawn.
+        ''' </summary>
+        Protected Overridable ReadOnly Property Topology() As PrimitiveTopology
+            Get
+                Return PrimitiveTopology.TriangleList
+            End Get
+        End Property
         Public Property ModelObject As ModelFormat()
             Get
                 Return m_ModelObject
@@ -280,8 +288,8 @@ Namespace DX11.Graphics
 			' Set the index buffer to active in the input assembler so it can be rendered.
 			deviceContext.InputAssembler.SetIndexBuffer(IndexBuffer, Format.R32_UInt, 0)
 
-			' Set the type of primitive that should be rendered from this vertex buffer, in this case triangles.
-			deviceContext.InputAssembler.PrimitiveTopology = PrimitiveTopology.TriangleList
+			' Set the type of primitive that should be rendered from this vertex buffer: triangles, or lines for Lines.
+			deviceContext.InputAssembler.PrimitiveTopology = Topology
 		End Sub
 
 		Private Sub ReleaseModel()

@@ -1,0 +1,250 @@
+' Stand-in for SharpDX's SharpDX.Direct3D11 namespace: the device context and its pipeline stages.
+' Direct3D is the renderer and the device, which these Linux machines lack; this file is written
+' from the project's callers, and only what they call is here. The context keeps what is bound so
+' that it can be read back; draws and clears draw nothing.
+
+Imports System.Runtime.InteropServices
+
+Namespace SharpDX.Direct3D11
+
+#Region " Enums "
+
+    Public Enum MapMode
+        Read = 1
+        Write = 2
+        ReadWrite = 3
+        WriteDiscard = 4
+        WriteNoOverwrite = 5
+    End Enum
+
+    <Flags()>
+    Public Enum MapFlags
+        None = 0
+        DoNotWait = &H100000
+    End Enum
+
+    <Flags()>
+    Public Enum DepthStencilClearFlags
+        Depth = 1
+        Stencil = 2
+    End Enum
+
+#End Region 'Enums
+
+#Region " DeviceContext "
+
+    Public Class DeviceContext
+        Implements IDisposable
+
+        Friend Sub New(ByVal device As Device)
+            Me.Device = device
+        End Sub
+
+        Public ReadOnly Property Device As Device
+        Public ReadOnly Property InputAssembler As New InputAssemblerStage()
+        Public ReadOnly Property OutputMerger As New OutputMergerStage()
+        Public ReadOnly Property Rasterizer As New RasterizerStage()
+        Public ReadOnly Property VertexShader As New VertexShaderStage()
+        Public ReadOnly Property PixelShader As New PixelShaderStage()
+
+        ''' <summary>Number of DrawIndexed calls so far.</summary>
+        Public ReadOnly Property DrawCallCount As Integer
+        ''' <summary>Sum of the index counts given to DrawIndexed.</summary>
+        Public ReadOnly Property DrawnIndexCount As Long
+        Public ReadOnly Property IsDisposed As Boolean
+
+        Public Sub ClearDepthStencilView(ByVal view As DepthStencilView, ByVal flags As DepthStencilClearFlags, ByVal depth As Single, ByVal stencil As Byte)
+            If view Is Nothing Then Throw New ArgumentNullException("view")
+        End Sub
+
+        Public Sub ClearRenderTargetView(ByVal view As RenderTargetView, ByVal color As SharpDX.Color4)
+            If view Is Nothing Then Throw New ArgumentNullException("view")
+        End Sub
+
+        ''' <summary>Draws nothing (there is no renderer); counts the call and its indices.</summary>
+        Public Sub DrawIndexed(ByVal indexCount As Integer, ByVal startIndexLocation As Integer, ByVal baseVertexLocation As Integer)
+            _DrawCallCount += 1
+            _DrawnIndexCount += indexCount
+        End Sub
+
+        ''' <summary>Copies a texture's pixel bytes into a texture of the same size; anything else copies nothing.</summary>
+        Public Sub CopyResource(ByVal source As Resource, ByVal destination As Resource)
+            If source Is Nothing Then Throw New ArgumentNullException("source")
+            If destination Is Nothing Then Throw New ArgumentNullException("destination")
+            Dim src As Texture2D = TryCast(source, Texture2D)
+            Dim dst As Texture2D = TryCast(destination, Texture2D)
+            If src IsNot Nothing AndAlso dst IsNot Nothing AndAlso src.Data IsNot Nothing AndAlso
+               src.Description.Width = dst.Description.Width AndAlso src.Description.Height = dst.Description.Height Then
+                dst.m_Data = CType(src.Data.Clone(), Byte())
+                dst.m_RowPitch = src.RowPitch
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Pins the resource's bytes until UnmapSubresource and hands out a writable stream over them.
+        ''' A resource without bytes (a texture made without data) or one already mapped throws.
+        ''' </summary>
+        Public Function MapSubresource(ByVal resource As Resource, ByVal mapMode As MapMode, ByVal mapFlags As MapFlags, ByRef stream As SharpDX.DataStream) As SharpDX.DataBox
+            If resource Is Nothing Then Throw New ArgumentNullException("resource")
+            If resource.Data Is Nothing Then Throw New ArgumentException("The resource holds no data to map.", "resource")
+            If resource.m_MapHandle.IsAllocated Then Throw New InvalidOperationException("The resource is already mapped.")
+            resource.m_MapHandle = GCHandle.Alloc(resource.Data, GCHandleType.Pinned)
+            Dim ptr As IntPtr = resource.m_MapHandle.AddrOfPinnedObject()
+            Dim length As Integer = resource.Data.Length
+            stream = New SharpDX.DataStream(ptr, length, True, True)
+            Dim pitch As Integer = length
+            If TypeOf resource Is Texture2D Then pitch = CType(resource, Texture2D).RowPitch
+            Return New SharpDX.DataBox(ptr, pitch, length)
+        End Function
+
+        Public Sub UnmapSubresource(ByVal resource As Resource, ByVal subresource As Integer)
+            If resource Is Nothing Then Throw New ArgumentNullException("resource")
+            If resource.m_MapHandle.IsAllocated Then resource.m_MapHandle.Free()
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            _IsDisposed = True
+        End Sub
+    End Class
+
+#End Region 'DeviceContext
+
+#Region " Stages "
+
+    Public Class InputAssemblerStage
+        Private ReadOnly m_VertexBuffers(31) As VertexBufferBinding
+
+        Public Property PrimitiveTopology As SharpDX.Direct3D.PrimitiveTopology
+        Public Property InputLayout As InputLayout
+        Public ReadOnly Property IndexBuffer As Buffer
+        Public ReadOnly Property IndexBufferFormat As SharpDX.DXGI.Format
+        Public ReadOnly Property IndexBufferOffset As Integer
+
+        Public Sub SetVertexBuffers(ByVal slot As Integer, ByVal binding As VertexBufferBinding)
+            m_VertexBuffers(slot) = binding
+        End Sub
+
+        ''' <summary>What SetVertexBuffers bound at slot (an empty binding if nothing).</summary>
+        Public Function GetVertexBuffer(ByVal slot As Integer) As VertexBufferBinding
+            Return m_VertexBuffers(slot)
+        End Function
+
+        Public Sub SetIndexBuffer(ByVal buffer As Buffer, ByVal format As SharpDX.DXGI.Format, ByVal offset As Integer)
+            _IndexBuffer = buffer
+            _IndexBufferFormat = format
+            _IndexBufferOffset = offset
+        End Sub
+    End Class
+
+    Public Class OutputMergerStage
+        Public ReadOnly Property RenderTargetView As RenderTargetView
+        Public ReadOnly Property DepthStencilView As DepthStencilView
+        Public Property DepthStencilState As DepthStencilState
+        Public ReadOnly Property DepthStencilReference As Integer
+        Public ReadOnly Property BlendState As BlendState
+        Public ReadOnly Property BlendFactor As SharpDX.Color4
+        Public ReadOnly Property BlendSampleMask As Integer
+
+        Public Sub SetTargets(ByVal depthStencilView As DepthStencilView, ByVal renderTargetView As RenderTargetView)
+            _DepthStencilView = depthStencilView
+            _RenderTargetView = renderTargetView
+        End Sub
+
+        Public Sub SetDepthStencilState(ByVal state As DepthStencilState)
+            SetDepthStencilState(state, 0)
+        End Sub
+
+        Public Sub SetDepthStencilState(ByVal state As DepthStencilState, ByVal reference As Integer)
+            DepthStencilState = state
+            _DepthStencilReference = reference
+        End Sub
+
+        ''' <summary>Binds the state with blend factor (1, 1, 1, 1) and all samples.</summary>
+        Public Sub SetBlendState(ByVal state As BlendState)
+            SetBlendState(state, New SharpDX.Color4(1.0F, 1.0F, 1.0F, 1.0F), -1)
+        End Sub
+
+        Public Sub SetBlendState(ByVal state As BlendState, ByVal blendFactor As SharpDX.Color4, ByVal sampleMask As Integer)
+            _BlendState = state
+            _BlendFactor = blendFactor
+            _BlendSampleMask = sampleMask
+        End Sub
+    End Class
+
+    Public Class RasterizerStage
+        Private m_Viewports As SharpDX.ViewportF() = New SharpDX.ViewportF() {}
+
+        Public Property State As RasterizerState
+
+        ''' <summary>Makes this the only viewport.</summary>
+        Public Sub SetViewport(ByVal x As Single, ByVal y As Single, ByVal width As Single, ByVal height As Single, ByVal minZ As Single, ByVal maxZ As Single)
+            m_Viewports = New SharpDX.ViewportF() {New SharpDX.ViewportF(x, y, width, height, minZ, maxZ)}
+        End Sub
+
+        ''' <summary>A copy of the viewports set; empty before any SetViewport.</summary>
+        Public Function GetViewports() As SharpDX.ViewportF()
+            Return CType(m_Viewports.Clone(), SharpDX.ViewportF())
+        End Function
+    End Class
+
+    ''' <summary>Slots shared by the vertex and pixel shader stages.</summary>
+    Public MustInherit Class CommonShaderStage
+        Private ReadOnly m_ConstantBuffers(13) As Buffer
+        Private ReadOnly m_ShaderResources(127) As ShaderResourceView
+        Private ReadOnly m_Samplers(15) As SamplerState
+
+        Public Sub SetConstantBuffer(ByVal slot As Integer, ByVal buffer As Buffer)
+            m_ConstantBuffers(slot) = buffer
+        End Sub
+
+        Public Sub SetShaderResource(ByVal slot As Integer, ByVal view As ShaderResourceView)
+            m_ShaderResources(slot) = view
+        End Sub
+
+        Public Sub SetSampler(ByVal slot As Integer, ByVal sampler As SamplerState)
+            m_Samplers(slot) = sampler
+        End Sub
+
+        Public Function GetConstantBuffers(ByVal startSlot As Integer, ByVal count As Integer) As Buffer()
+            Return Slice(m_ConstantBuffers, startSlot, count)
+        End Function
+
+        Public Function GetShaderResources(ByVal startSlot As Integer, ByVal count As Integer) As ShaderResourceView()
+            Return Slice(m_ShaderResources, startSlot, count)
+        End Function
+
+        ''' <summary>What was set at the slots; Nothing where unset.</summary>
+        Public Function GetSamplers(ByVal startSlot As Integer, ByVal count As Integer) As SamplerState()
+            Return Slice(m_Samplers, startSlot, count)
+        End Function
+
+        Private Shared Function Slice(Of T)(ByVal slots() As T, ByVal startSlot As Integer, ByVal count As Integer) As T()
+            Dim result(count - 1) As T
+            Array.Copy(slots, startSlot, result, 0, count)
+            Return result
+        End Function
+    End Class
+
+    Public Class VertexShaderStage
+        Inherits CommonShaderStage
+
+        Public ReadOnly Property Shader As VertexShader
+
+        Public Sub [Set](ByVal shader As VertexShader)
+            _Shader = shader
+        End Sub
+    End Class
+
+    Public Class PixelShaderStage
+        Inherits CommonShaderStage
+
+        Public ReadOnly Property Shader As PixelShader
+
+        Public Sub [Set](ByVal shader As PixelShader)
+            _Shader = shader
+        End Sub
+    End Class
+
+#End Region 'Stages
+
+End Namespace

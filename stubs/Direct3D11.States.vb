@@ -1,0 +1,312 @@
+' Stand-in for SharpDX's SharpDX.Direct3D11 namespace: render states, shaders and input layouts.
+' Direct3D is the renderer and the device, which these Linux machines lack; this file is written
+' from the project's callers, and only what they call is here. Each object keeps its description.
+
+Namespace SharpDX.Direct3D11
+
+#Region " Enums "
+
+    Public Enum DepthWriteMask
+        Zero = 0
+        All = 1
+    End Enum
+
+    Public Enum Comparison
+        Never = 1
+        Less = 2
+        Equal = 3
+        LessEqual = 4
+        Greater = 5
+        NotEqual = 6
+        GreaterEqual = 7
+        Always = 8
+    End Enum
+
+    Public Enum StencilOperation
+        Keep = 1
+        Zero = 2
+        Replace = 3
+        IncrementAndClamp = 4
+        DecrementAndClamp = 5
+        Invert = 6
+        Increment = 7
+        Decrement = 8
+    End Enum
+
+    Public Enum CullMode
+        None = 1
+        Front = 2
+        Back = 3
+    End Enum
+
+    Public Enum FillMode
+        Wireframe = 2
+        Solid = 3
+    End Enum
+
+    Public Enum BlendOption
+        Zero = 1
+        One = 2
+        SourceColor = 3
+        InverseSourceColor = 4
+        SourceAlpha = 5
+        InverseSourceAlpha = 6
+        DestinationAlpha = 7
+        InverseDestinationAlpha = 8
+        DestinationColor = 9
+        InverseDestinationColor = 10
+        SourceAlphaSaturate = 11
+        BlendFactor = 14
+        InverseBlendFactor = 15
+    End Enum
+
+    Public Enum BlendOperation
+        Add = 1
+        Subtract = 2
+        ReverseSubtract = 3
+        Minimum = 4
+        Maximum = 5
+    End Enum
+
+    <Flags()>
+    Public Enum ColorWriteMaskFlags
+        None = 0
+        Red = 1
+        Green = 2
+        Blue = 4
+        Alpha = 8
+        All = 15
+    End Enum
+
+    Public Enum Filter
+        MinMagMipPoint = 0
+        MinMagMipLinear = &H15
+        Anisotropic = &H55
+        ComparisonMinMagMipLinear = &H95
+    End Enum
+
+    Public Enum TextureAddressMode
+        Wrap = 1
+        Mirror = 2
+        Clamp = 3
+        Border = 4
+    End Enum
+
+    Public Enum InputClassification
+        PerVertexData = 0
+        PerInstanceData = 1
+    End Enum
+
+#End Region 'Enums
+
+#Region " Descriptions "
+
+    Public Structure DepthStencilOperationDescription
+        Public FailOperation As StencilOperation
+        Public DepthFailOperation As StencilOperation
+        Public PassOperation As StencilOperation
+        Public Comparison As Comparison
+    End Structure
+
+    Public Structure DepthStencilStateDescription
+        Public IsDepthEnabled As Boolean
+        Public DepthWriteMask As DepthWriteMask
+        Public DepthComparison As Comparison
+        Public IsStencilEnabled As Boolean
+        Public StencilReadMask As Byte
+        Public StencilWriteMask As Byte
+        Public FrontFace As DepthStencilOperationDescription
+        Public BackFace As DepthStencilOperationDescription
+    End Structure
+
+    Public Structure RasterizerStateDescription
+        Public IsAntialiasedLineEnabled As Boolean
+        Public CullMode As CullMode
+        Public DepthBias As Integer
+        Public DepthBiasClamp As Single
+        Public IsDepthClipEnabled As Boolean
+        Public FillMode As FillMode
+        Public IsFrontCounterClockwise As Boolean
+        Public IsMultisampleEnabled As Boolean
+        Public IsScissorEnabled As Boolean
+        Public SlopeScaledDepthBias As Single
+    End Structure
+
+    Public Structure RenderTargetBlendDescription
+        Public IsBlendEnabled As Boolean
+        Public SourceBlend As BlendOption
+        Public DestinationBlend As BlendOption
+        Public BlendOperation As BlendOperation
+        Public SourceAlphaBlend As BlendOption
+        Public DestinationAlphaBlend As BlendOption
+        Public AlphaBlendOperation As BlendOperation
+        Public RenderTargetWriteMask As ColorWriteMaskFlags
+    End Structure
+
+    ''' <summary>A class, so that New gives the eight RenderTarget entries ready to fill.</summary>
+    Public Class BlendStateDescription
+        Public AlphaToCoverageEnable As Boolean
+        Public IndependentBlendEnable As Boolean
+        Public RenderTarget() As RenderTargetBlendDescription
+
+        Public Sub New()
+            RenderTarget = New RenderTargetBlendDescription(7) {}
+        End Sub
+
+        ''' <summary>A copy with its own RenderTarget array.</summary>
+        Public Function Clone() As BlendStateDescription
+            Dim copy As BlendStateDescription = CType(MemberwiseClone(), BlendStateDescription)
+            copy.RenderTarget = CType(RenderTarget.Clone(), RenderTargetBlendDescription())
+            Return copy
+        End Function
+    End Class
+
+    Public Structure SamplerStateDescription
+        Public Filter As Filter
+        Public AddressU As TextureAddressMode
+        Public AddressV As TextureAddressMode
+        Public AddressW As TextureAddressMode
+        Public MipLodBias As Single
+        Public MaximumAnisotropy As Integer
+        Public ComparisonFunction As Comparison
+        Public BorderColor As SharpDX.Color4
+        Public MinimumLod As Single
+        Public MaximumLod As Single
+    End Structure
+
+    Public Structure InputElement
+        Public Const AppendAligned As Integer = -1
+
+        Public SemanticName As String
+        Public SemanticIndex As Integer
+        Public Format As SharpDX.DXGI.Format
+        Public AlignedByteOffset As Integer
+        Public Slot As Integer
+        Public Classification As InputClassification
+        Public InstanceDataStepRate As Integer
+
+        Public Sub New(ByVal semanticName As String, ByVal semanticIndex As Integer, ByVal format As SharpDX.DXGI.Format,
+                       ByVal alignedByteOffset As Integer, ByVal slot As Integer,
+                       ByVal classification As InputClassification, ByVal stepRate As Integer)
+            Me.SemanticName = semanticName
+            Me.SemanticIndex = semanticIndex
+            Me.Format = format
+            Me.AlignedByteOffset = alignedByteOffset
+            Me.Slot = slot
+            Me.Classification = classification
+            Me.InstanceDataStepRate = stepRate
+        End Sub
+    End Structure
+
+#End Region 'Descriptions
+
+#Region " States "
+
+    Public Class DepthStencilState
+        Inherits DeviceChild
+
+        Public Sub New(ByVal device As Device, ByVal description As DepthStencilStateDescription)
+            MyBase.New(device)
+            Me.Description = description
+        End Sub
+
+        Public ReadOnly Property Description As DepthStencilStateDescription
+    End Class
+
+    Public Class RasterizerState
+        Inherits DeviceChild
+
+        Public Sub New(ByVal device As Device, ByVal description As RasterizerStateDescription)
+            MyBase.New(device)
+            Me.Description = description
+        End Sub
+
+        Public ReadOnly Property Description As RasterizerStateDescription
+    End Class
+
+    ''' <summary>Keeps its own copy of the description, so later changes to the caller's one do not reach it.</summary>
+    Public Class BlendState
+        Inherits DeviceChild
+
+        Private ReadOnly m_Description As BlendStateDescription
+
+        Public Sub New(ByVal device As Device, ByVal description As BlendStateDescription)
+            MyBase.New(device)
+            If description Is Nothing Then Throw New ArgumentNullException("description")
+            m_Description = description.Clone()
+        End Sub
+
+        ''' <summary>Returns a copy each time.</summary>
+        Public ReadOnly Property Description As BlendStateDescription
+            Get
+                Return m_Description.Clone()
+            End Get
+        End Property
+    End Class
+
+    Public Class SamplerState
+        Inherits DeviceChild
+
+        Public Sub New(ByVal device As Device, ByVal description As SamplerStateDescription)
+            MyBase.New(device)
+            Me.Description = description
+        End Sub
+
+        Public ReadOnly Property Description As SamplerStateDescription
+    End Class
+
+#End Region 'States
+
+#Region " Shaders "
+
+    ''' <summary>Needs bytecode compiled for a vs_ profile, as Direct3D does.</summary>
+    Public Class VertexShader
+        Inherits DeviceChild
+
+        Public Sub New(ByVal device As Device, ByVal bytecode As SharpDX.D3DCompiler.ShaderBytecode)
+            MyBase.New(device)
+            If bytecode Is Nothing Then Throw New ArgumentNullException("bytecode")
+            If Not bytecode.Profile.StartsWith("vs_", StringComparison.OrdinalIgnoreCase) Then
+                Throw New ArgumentException("Not vertex shader bytecode: " & bytecode.Profile, "bytecode")
+            End If
+            Me.Bytecode = bytecode
+        End Sub
+
+        Public ReadOnly Property Bytecode As SharpDX.D3DCompiler.ShaderBytecode
+    End Class
+
+    ''' <summary>Needs bytecode compiled for a ps_ profile, as Direct3D does.</summary>
+    Public Class PixelShader
+        Inherits DeviceChild
+
+        Public Sub New(ByVal device As Device, ByVal bytecode As SharpDX.D3DCompiler.ShaderBytecode)
+            MyBase.New(device)
+            If bytecode Is Nothing Then Throw New ArgumentNullException("bytecode")
+            If Not bytecode.Profile.StartsWith("ps_", StringComparison.OrdinalIgnoreCase) Then
+                Throw New ArgumentException("Not pixel shader bytecode: " & bytecode.Profile, "bytecode")
+            End If
+            Me.Bytecode = bytecode
+        End Sub
+
+        Public ReadOnly Property Bytecode As SharpDX.D3DCompiler.ShaderBytecode
+    End Class
+
+    ''' <summary>Keeps a copy of its elements; an empty list throws ArgumentException.</summary>
+    Public Class InputLayout
+        Inherits DeviceChild
+
+        Public Sub New(ByVal device As Device, ByVal signature As SharpDX.D3DCompiler.ShaderSignature, ByVal elements() As InputElement)
+            MyBase.New(device)
+            If signature Is Nothing Then Throw New ArgumentNullException("signature")
+            If elements Is Nothing OrElse elements.Length = 0 Then Throw New ArgumentException("An input layout needs at least one element.", "elements")
+            Me.Signature = signature
+            Me.Elements = CType(elements.Clone(), InputElement())
+        End Sub
+
+        Public ReadOnly Property Signature As SharpDX.D3DCompiler.ShaderSignature
+        Public ReadOnly Property Elements As InputElement()
+    End Class
+
+#End Region 'Shaders
+
+End Namespace
