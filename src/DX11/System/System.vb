@@ -1532,7 +1532,8 @@ Public Class System
                     End If
                 End If
             Case Keys.T
-                If m_TextureForm Is Nothing Then
+                ' Closing a shown modeless form disposes it, so a closed dialog is made anew.
+                If m_TextureForm Is Nothing OrElse m_TextureForm.IsDisposed Then
                     m_TextureForm = New TextureForm
                     m_TextureForm.sys = Me
                     m_TextureForm.Show()
