@@ -2179,10 +2179,10 @@ Namespace DX11.Graphics
                 Else
                     StartIndex = Me.StoryLine(I1)
                 End If
-                ' For the last story the end is the upper bound of StoryLine, which is
-                ' NumberStorys. The clamp below keeps it within m_Lines.
+                ' The last story ends at the last index of m_Lines. The clamp below keeps any
+                ' other end within m_Lines.
                 If I1 = Me.NumberStorys Then
-                    EndIndex = UBound(Me.StoryLine)
+                    EndIndex = Me.m_Lines.Count - 1
                 Else
                     EndIndex = Me.StoryLine(I1 + 1) - 1
                 End If
@@ -2214,7 +2214,7 @@ Namespace DX11.Graphics
                     StartIndex = Me.StoryUnShaddedFrameArea(I1)
                 End If
                 If I1 = Me.NumberStorys Then
-                    EndIndex = UBound(Me.StoryUnShaddedFrameArea)
+                    EndIndex = Me.m_UnShaddedFrameAreas.Count - 1
                 Else
                     EndIndex = Me.StoryUnShaddedFrameArea(I1 + 1) - 1
                 End If
@@ -2238,7 +2238,7 @@ Namespace DX11.Graphics
                     StartIndex = Me.StoryFrameLine(I1)
                 End If
                 If I1 = Me.NumberStorys Then
-                    EndIndex = UBound(Me.StoryFrameLine)
+                    EndIndex = Me.m_FrameLines.Count - 1
                 Else
                     EndIndex = Me.StoryFrameLine(I1 + 1) - 1
                 End If
@@ -2287,7 +2287,7 @@ Namespace DX11.Graphics
                     StartIndex = Me.StoryUnShaddedArea(I1)
                 End If
                 If I1 = Me.NumberStorys Then
-                    EndIndex = UBound(Me.StoryUnShaddedArea)
+                    EndIndex = Me.m_UnShaddedAreas.Count - 1
                 Else
                     EndIndex = Me.StoryUnShaddedArea(I1 + 1) - 1
                 End If

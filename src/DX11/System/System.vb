@@ -1320,9 +1320,10 @@ Public Class System
         Graphics.Camera.SetFocus(FocusPnt.X, FocusPnt.Y, FocusPnt.Z)
     End Function
     ''' <summary>
-    ''' Copies the current render target into a new GPU texture of the configured size. CopyResource
-    ''' needs matching dimensions, a compatible format and the same sample count. The render target
-    ''' must therefore be Configuration.Width by Configuration.Height, R8G8B8A8 and single-sampled.
+    ''' Copies the current render target into a new GPU texture of the configured size, writes it
+    ''' to inFileName as a PNG image and returns that image. CopyResource needs matching
+    ''' dimensions, a compatible format and the same sample count. The render target must
+    ''' therefore be Configuration.Width by Configuration.Height, R8G8B8A8 and single-sampled.
     ''' </summary>
     Public Function SaveImage(ByVal inFileName As String) As Bitmap
         Dim texture As SharpDX.Direct3D11.Resource
@@ -1341,8 +1342,12 @@ Public Class System
         description2.SampleDescription = New SharpDX.DXGI.SampleDescription(1, 0)
         description2.Usage = SharpDX.Direct3D11.ResourceUsage.Default
         Dim texture2D As New SharpDX.Direct3D11.Texture2D(Graphics.D3D.Device, description2)
-        Graphics.D3D.DeviceContext.CopyResource(texture2D, texture)
-
+        Graphics.D3D.DeviceContext.CopyResource(texture, texture2D)
+        SharpDX.Direct3D11.Resource.ToFile(Graphics.D3D.DeviceContext, texture2D, SharpDX.Direct3D11.ImageFileFormat.Png, inFileName)
+        texture2D.Dispose()
+        Using image As Image = Image.FromFile(inFileName)
+            Return New Bitmap(image)
+        End Using
     End Function
 #End Region
     Public Sub Run(ByRef inString() As String)
