@@ -11,15 +11,6 @@ Namespace SharpDX.D3DCompiler
     <Flags()>
     Public Enum ShaderFlags
         None = 0
-        Debug = 1
-        SkipValidation = 2
-        SkipOptimization = 4
-        PackMatrixRowMajor = 8
-        PackMatrixColumnMajor = 16
-        EnableStrictness = 2048
-        EnableBackwardsCompatibility = 4096
-        OptimizationLevel3 = 32768
-        WarningsAreErrors = 262144
     End Enum
 
     <Flags()>
@@ -40,22 +31,17 @@ Namespace SharpDX.D3DCompiler
         End Sub
     End Class
 
-    ''' <summary>A compiled shader: its SPIR-V bytes in Data, with the source, entry point and profile.</summary>
+    ''' <summary>A compiled shader: its SPIR-V bytes in Data, with the profile it was compiled for.</summary>
     Public Class ShaderBytecode
         Implements IDisposable
 
-        Friend Sub New(ByVal data As Byte(), ByVal source As String, ByVal entryPoint As String, ByVal profile As String)
+        Friend Sub New(ByVal data As Byte(), ByVal profile As String)
             Me.Data = data
-            Me.Source = source
-            Me.EntryPoint = entryPoint
             Me.Profile = profile
         End Sub
 
         Public ReadOnly Property Data As Byte()
-        Public ReadOnly Property Source As String
-        Public ReadOnly Property EntryPoint As String
         Public ReadOnly Property Profile As String
-        Public ReadOnly Property IsDisposed As Boolean
 
         ''' <summary>
         ''' Compiles the HLSL file's entry point with glslangValidator, as a vertex shader for a vs_
@@ -111,35 +97,29 @@ Namespace SharpDX.D3DCompiler
                 If failed Then
                     Throw New CompilationException(fileName & " (" & entryPoint & ", " & profile & "): " & output.Trim())
                 End If
-                Return New ShaderBytecode(data, source, entryPoint, profile)
+                Return New ShaderBytecode(data, profile)
             Finally
                 If File.Exists(outFile) Then File.Delete(outFile)
             End Try
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            _IsDisposed = True
         End Sub
     End Class
 
-    ''' <summary>The input signature of a compiled shader; it only keeps the bytecode.</summary>
+    ''' <summary>The input signature of a compiled shader; there is nothing in it to read.</summary>
     Public Class ShaderSignature
         Implements IDisposable
 
-        Private Sub New(ByVal bytecode As ShaderBytecode)
-            Me.Bytecode = bytecode
+        Private Sub New()
         End Sub
-
-        Public ReadOnly Property Bytecode As ShaderBytecode
-        Public ReadOnly Property IsDisposed As Boolean
 
         Public Shared Function GetInputSignature(ByVal bytecode As ShaderBytecode) As ShaderSignature
             If bytecode Is Nothing Then Throw New ArgumentNullException("bytecode")
-            Return New ShaderSignature(bytecode)
+            Return New ShaderSignature()
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            _IsDisposed = True
         End Sub
     End Class
 

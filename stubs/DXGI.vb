@@ -8,7 +8,6 @@ Namespace SharpDX.DXGI
 
     ''' <summary>Pixel formats; the values are those of DXGI_FORMAT.</summary>
     Public Enum Format
-        Unknown = 0
         R32G32B32A32_Float = 2
         R32G32B32_Float = 6
         R32G32_Float = 16
@@ -16,12 +15,9 @@ Namespace SharpDX.DXGI
         R8G8B8A8_UInt = 30
         R8G8B8A8_SNorm = 31
         R8G8B8A8_SInt = 32
-        D32_Float = 40
-        R32_Float = 41
         R32_UInt = 42
         D24_UNorm_S8_UInt = 45
         D16_UNorm = 55
-        R16_UInt = 57
         B8G8R8A8_UNorm = 87
     End Enum
 
@@ -33,24 +29,16 @@ Namespace SharpDX.DXGI
 
     <Flags()>
     Public Enum Usage
-        ShaderInput = &H10
         RenderTargetOutput = &H20
-        BackBuffer = &H40
-        [Shared] = &H80
-        [ReadOnly] = &H100
-        DiscardOnPresent = &H200
-        UnorderedAccess = &H400
     End Enum
 
     <Flags()>
     Public Enum SwapChainFlags
         None = 0
-        AllowModeSwitch = 2
     End Enum
 
     Public Enum SwapEffect
         Discard = 0
-        Sequential = 1
     End Enum
 
     <Flags()>
@@ -188,7 +176,6 @@ Namespace SharpDX.DXGI
 
         Friend Sub New(ByVal description As SwapChainDescription)
             Me.Description = description
-            Me.IsFullscreen = Not description.IsWindowed
         End Sub
 
         ''' <summary>The SharpDX.Direct3D11.Device made with it.</summary>
@@ -196,7 +183,6 @@ Namespace SharpDX.DXGI
 
         Public ReadOnly Property Description As SwapChainDescription
         Public ReadOnly Property PresentCount As Integer
-        Public ReadOnly Property IsFullscreen As Boolean
         Public ReadOnly Property IsDisposed As Boolean
 
         Public Sub Present(ByVal syncInterval As Integer, ByVal flags As PresentFlags)
@@ -204,8 +190,8 @@ Namespace SharpDX.DXGI
             _PresentCount += 1
         End Sub
 
+        ''' <summary>There is no full-screen mode to leave or enter.</summary>
         Public Sub SetFullscreenState(ByVal isFullscreen As Boolean, ByVal target As Output)
-            _IsFullscreen = isFullscreen
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose

@@ -10,23 +10,17 @@ Namespace SharpDX.Direct3D11
 #Region " Enums "
 
     Public Enum MapMode
-        Read = 1
-        Write = 2
-        ReadWrite = 3
         WriteDiscard = 4
-        WriteNoOverwrite = 5
     End Enum
 
     <Flags()>
     Public Enum MapFlags
         None = 0
-        DoNotWait = &H100000
     End Enum
 
     <Flags()>
     Public Enum DepthStencilClearFlags
         Depth = 1
-        Stencil = 2
     End Enum
 
 #End Region 'Enums
@@ -47,8 +41,6 @@ Namespace SharpDX.Direct3D11
         Public ReadOnly Property VertexShader As New VertexShaderStage()
         Public ReadOnly Property PixelShader As New PixelShaderStage()
 
-        ''' <summary>Number of DrawIndexed calls so far.</summary>
-        Public ReadOnly Property DrawCallCount As Integer
         ''' <summary>Sum of the index counts given to DrawIndexed.</summary>
         Public ReadOnly Property DrawnIndexCount As Long
         Public ReadOnly Property IsDisposed As Boolean
@@ -61,9 +53,8 @@ Namespace SharpDX.Direct3D11
             If view Is Nothing Then Throw New ArgumentNullException("view")
         End Sub
 
-        ''' <summary>Draws nothing (there is no renderer); counts the call and its indices.</summary>
+        ''' <summary>Draws nothing (there is no renderer); counts the indices.</summary>
         Public Sub DrawIndexed(ByVal indexCount As Integer, ByVal startIndexLocation As Integer, ByVal baseVertexLocation As Integer)
-            _DrawCallCount += 1
             _DrawnIndexCount += indexCount
         End Sub
 
@@ -111,28 +102,15 @@ Namespace SharpDX.Direct3D11
 
 #Region " Stages "
 
+    ''' <summary>Nothing reads the bound buffers back, so only topology and layout are kept.</summary>
     Public Class InputAssemblerStage
-        Private ReadOnly m_VertexBuffers(31) As VertexBufferBinding
-
         Public Property PrimitiveTopology As SharpDX.Direct3D.PrimitiveTopology
         Public Property InputLayout As InputLayout
-        Public ReadOnly Property IndexBuffer As Buffer
-        Public ReadOnly Property IndexBufferFormat As SharpDX.DXGI.Format
-        Public ReadOnly Property IndexBufferOffset As Integer
 
         Public Sub SetVertexBuffers(ByVal slot As Integer, ByVal binding As VertexBufferBinding)
-            m_VertexBuffers(slot) = binding
         End Sub
 
-        ''' <summary>What SetVertexBuffers bound at slot (an empty binding if nothing).</summary>
-        Public Function GetVertexBuffer(ByVal slot As Integer) As VertexBufferBinding
-            Return m_VertexBuffers(slot)
-        End Function
-
         Public Sub SetIndexBuffer(ByVal buffer As Buffer, ByVal format As SharpDX.DXGI.Format, ByVal offset As Integer)
-            _IndexBuffer = buffer
-            _IndexBufferFormat = format
-            _IndexBufferOffset = offset
         End Sub
     End Class
 
@@ -140,10 +118,7 @@ Namespace SharpDX.Direct3D11
         Public ReadOnly Property RenderTargetView As RenderTargetView
         Public ReadOnly Property DepthStencilView As DepthStencilView
         Public Property DepthStencilState As DepthStencilState
-        Public ReadOnly Property DepthStencilReference As Integer
         Public ReadOnly Property BlendState As BlendState
-        Public ReadOnly Property BlendFactor As SharpDX.Color4
-        Public ReadOnly Property BlendSampleMask As Integer
 
         Public Sub SetTargets(ByVal depthStencilView As DepthStencilView, ByVal renderTargetView As RenderTargetView)
             _DepthStencilView = depthStencilView
@@ -156,18 +131,14 @@ Namespace SharpDX.Direct3D11
 
         Public Sub SetDepthStencilState(ByVal state As DepthStencilState, ByVal reference As Integer)
             DepthStencilState = state
-            _DepthStencilReference = reference
         End Sub
 
-        ''' <summary>Binds the state with blend factor (1, 1, 1, 1) and all samples.</summary>
         Public Sub SetBlendState(ByVal state As BlendState)
-            SetBlendState(state, New SharpDX.Color4(1.0F, 1.0F, 1.0F, 1.0F), -1)
+            _BlendState = state
         End Sub
 
         Public Sub SetBlendState(ByVal state As BlendState, ByVal blendFactor As SharpDX.Color4, ByVal sampleMask As Integer)
             _BlendState = state
-            _BlendFactor = blendFactor
-            _BlendSampleMask = sampleMask
         End Sub
     End Class
 
@@ -187,40 +158,24 @@ Namespace SharpDX.Direct3D11
         End Function
     End Class
 
-    ''' <summary>Slots shared by the vertex and pixel shader stages.</summary>
+    ''' <summary>Slots shared by the vertex and pixel shader stages; the samplers are kept.</summary>
     Public MustInherit Class CommonShaderStage
-        Private ReadOnly m_ConstantBuffers(13) As Buffer
-        Private ReadOnly m_ShaderResources(127) As ShaderResourceView
         Private ReadOnly m_Samplers(15) As SamplerState
 
         Public Sub SetConstantBuffer(ByVal slot As Integer, ByVal buffer As Buffer)
-            m_ConstantBuffers(slot) = buffer
         End Sub
 
         Public Sub SetShaderResource(ByVal slot As Integer, ByVal view As ShaderResourceView)
-            m_ShaderResources(slot) = view
         End Sub
 
         Public Sub SetSampler(ByVal slot As Integer, ByVal sampler As SamplerState)
             m_Samplers(slot) = sampler
         End Sub
 
-        Public Function GetConstantBuffers(ByVal startSlot As Integer, ByVal count As Integer) As Buffer()
-            Return Slice(m_ConstantBuffers, startSlot, count)
-        End Function
-
-        Public Function GetShaderResources(ByVal startSlot As Integer, ByVal count As Integer) As ShaderResourceView()
-            Return Slice(m_ShaderResources, startSlot, count)
-        End Function
-
         ''' <summary>What was set at the slots; Nothing where unset.</summary>
         Public Function GetSamplers(ByVal startSlot As Integer, ByVal count As Integer) As SamplerState()
-            Return Slice(m_Samplers, startSlot, count)
-        End Function
-
-        Private Shared Function Slice(Of T)(ByVal slots() As T, ByVal startSlot As Integer, ByVal count As Integer) As T()
-            Dim result(count - 1) As T
-            Array.Copy(slots, startSlot, result, 0, count)
+            Dim result(count - 1) As SamplerState
+            Array.Copy(m_Samplers, startSlot, result, 0, count)
             Return result
         End Function
     End Class
@@ -228,20 +183,14 @@ Namespace SharpDX.Direct3D11
     Public Class VertexShaderStage
         Inherits CommonShaderStage
 
-        Public ReadOnly Property Shader As VertexShader
-
         Public Sub [Set](ByVal shader As VertexShader)
-            _Shader = shader
         End Sub
     End Class
 
     Public Class PixelShaderStage
         Inherits CommonShaderStage
 
-        Public ReadOnly Property Shader As PixelShader
-
         Public Sub [Set](ByVal shader As PixelShader)
-            _Shader = shader
         End Sub
     End Class
 

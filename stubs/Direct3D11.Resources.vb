@@ -14,15 +14,11 @@ Namespace SharpDX.Direct3D11
     <Flags()>
     Public Enum DeviceCreationFlags
         None = 0
-        SingleThreaded = 1
-        Debug = 2
     End Enum
 
     Public Enum ResourceUsage
         [Default] = 0
-        Immutable = 1
         Dynamic = 2
-        Staging = 3
     End Enum
 
     <Flags()>
@@ -32,17 +28,14 @@ Namespace SharpDX.Direct3D11
         IndexBuffer = 2
         ConstantBuffer = 4
         ShaderResource = 8
-        StreamOutput = 16
         RenderTarget = 32
         DepthStencil = 64
-        UnorderedAccess = 128
     End Enum
 
     <Flags()>
     Public Enum CpuAccessFlags
         None = 0
         Write = &H10000
-        Read = &H20000
     End Enum
 
     <Flags()>
@@ -55,17 +48,10 @@ Namespace SharpDX.Direct3D11
         Bmp = 0
         Jpg = 1
         Png = 3
-        Dds = 4
     End Enum
 
     Public Enum DepthStencilViewDimension
-        Unknown = 0
-        Texture1D = 1
-        Texture1DArray = 2
         Texture2D = 3
-        Texture2DArray = 4
-        Texture2DMultisampled = 5
-        Texture2DMultisampledArray = 6
     End Enum
 
 #End Region 'Enums

@@ -7,94 +7,55 @@ Namespace SharpDX.Direct3D11
 #Region " Enums "
 
     Public Enum DepthWriteMask
-        Zero = 0
         All = 1
     End Enum
 
     Public Enum Comparison
-        Never = 1
         Less = 2
-        Equal = 3
-        LessEqual = 4
-        Greater = 5
-        NotEqual = 6
-        GreaterEqual = 7
         Always = 8
     End Enum
 
     Public Enum StencilOperation
         Keep = 1
-        Zero = 2
-        Replace = 3
-        IncrementAndClamp = 4
-        DecrementAndClamp = 5
-        Invert = 6
         Increment = 7
         Decrement = 8
     End Enum
 
     Public Enum CullMode
-        None = 1
-        Front = 2
         Back = 3
     End Enum
 
     Public Enum FillMode
-        Wireframe = 2
         Solid = 3
     End Enum
 
     Public Enum BlendOption
         Zero = 1
         One = 2
-        SourceColor = 3
-        InverseSourceColor = 4
         SourceAlpha = 5
         InverseSourceAlpha = 6
-        DestinationAlpha = 7
-        InverseDestinationAlpha = 8
-        DestinationColor = 9
-        InverseDestinationColor = 10
-        SourceAlphaSaturate = 11
-        BlendFactor = 14
-        InverseBlendFactor = 15
     End Enum
 
     Public Enum BlendOperation
         Add = 1
-        Subtract = 2
-        ReverseSubtract = 3
-        Minimum = 4
-        Maximum = 5
     End Enum
 
     <Flags()>
     Public Enum ColorWriteMaskFlags
-        None = 0
-        Red = 1
-        Green = 2
-        Blue = 4
-        Alpha = 8
         All = 15
     End Enum
 
     Public Enum Filter
-        MinMagMipPoint = 0
         MinMagMipLinear = &H15
-        Anisotropic = &H55
-        ComparisonMinMagMipLinear = &H95
     End Enum
 
     Public Enum TextureAddressMode
         Wrap = 1
-        Mirror = 2
         Clamp = 3
-        Border = 4
     End Enum
 
     Public Enum InputClassification
         PerVertexData = 0
-        PerInstanceData = 1
     End Enum
 
 #End Region 'Enums
@@ -269,10 +230,7 @@ Namespace SharpDX.Direct3D11
             If Not bytecode.Profile.StartsWith("vs_", StringComparison.OrdinalIgnoreCase) Then
                 Throw New ArgumentException("Not vertex shader bytecode: " & bytecode.Profile, "bytecode")
             End If
-            Me.Bytecode = bytecode
         End Sub
-
-        Public ReadOnly Property Bytecode As SharpDX.D3DCompiler.ShaderBytecode
     End Class
 
     ''' <summary>Needs bytecode compiled for a ps_ profile, as Direct3D does.</summary>
@@ -285,13 +243,10 @@ Namespace SharpDX.Direct3D11
             If Not bytecode.Profile.StartsWith("ps_", StringComparison.OrdinalIgnoreCase) Then
                 Throw New ArgumentException("Not pixel shader bytecode: " & bytecode.Profile, "bytecode")
             End If
-            Me.Bytecode = bytecode
         End Sub
-
-        Public ReadOnly Property Bytecode As SharpDX.D3DCompiler.ShaderBytecode
     End Class
 
-    ''' <summary>Keeps a copy of its elements; an empty list throws ArgumentException.</summary>
+    ''' <summary>An empty list of elements throws ArgumentException.</summary>
     Public Class InputLayout
         Inherits DeviceChild
 
@@ -299,12 +254,7 @@ Namespace SharpDX.Direct3D11
             MyBase.New(device)
             If signature Is Nothing Then Throw New ArgumentNullException("signature")
             If elements Is Nothing OrElse elements.Length = 0 Then Throw New ArgumentException("An input layout needs at least one element.", "elements")
-            Me.Signature = signature
-            Me.Elements = CType(elements.Clone(), InputElement())
         End Sub
-
-        Public ReadOnly Property Signature As SharpDX.D3DCompiler.ShaderSignature
-        Public ReadOnly Property Elements As InputElement()
     End Class
 
 #End Region 'Shaders

@@ -9,51 +9,33 @@ Imports System.IO
 Namespace SharpDX.Toolkit.Graphics
 
     Public Enum SpriteSortMode
-        Deferred = 0
-        Immediate = 1
-        Texture = 2
         BackToFront = 3
-        FrontToBack = 4
     End Enum
 
     <Flags()>
     Public Enum SpriteEffects
         None = 0
-        FlipHorizontally = 1
-        FlipVertically = 2
     End Enum
 
     Public Class GraphicsDevice
         Implements IDisposable
-
-        Private m_Viewports As SharpDX.ViewportF() = New SharpDX.ViewportF() {}
 
         Private Sub New(ByVal device As SharpDX.Direct3D11.Device)
             Me.Device = device
         End Sub
 
         Public ReadOnly Property Device As SharpDX.Direct3D11.Device
-        Public ReadOnly Property IsDisposed As Boolean
 
         Public Shared Function [New](ByVal device As SharpDX.Direct3D11.Device) As GraphicsDevice
             If device Is Nothing Then Throw New ArgumentNullException("device")
             Return New GraphicsDevice(device)
         End Function
 
+        ''' <summary>Nothing is drawn, so the viewports are not kept.</summary>
         Public Sub SetViewports(ByVal ParamArray viewports() As SharpDX.ViewportF)
-            If viewports Is Nothing Then viewports = New SharpDX.ViewportF() {}
-            m_Viewports = CType(viewports.Clone(), SharpDX.ViewportF())
         End Sub
 
-        ''' <summary>A copy of the viewports last set.</summary>
-        Public ReadOnly Property Viewports As SharpDX.ViewportF()
-            Get
-                Return CType(m_Viewports.Clone(), SharpDX.ViewportF())
-            End Get
-        End Property
-
         Public Sub Dispose() Implements IDisposable.Dispose
-            _IsDisposed = True
         End Sub
     End Class
 
@@ -66,28 +48,21 @@ Namespace SharpDX.Toolkit.Graphics
 
         Public Sub New(ByVal device As GraphicsDevice, ByVal batchCapacity As Integer)
             If device Is Nothing Then Throw New ArgumentNullException("device")
-            Me.GraphicsDevice = device
-            Me.BatchCapacity = batchCapacity
         End Sub
 
-        Public ReadOnly Property GraphicsDevice As GraphicsDevice
-        Public ReadOnly Property BatchCapacity As Integer
-        Public ReadOnly Property SortMode As SpriteSortMode
-        Public ReadOnly Property IsBegun As Boolean
+        Private m_IsBegun As Boolean
         Public ReadOnly Property DrawnStrings As New List(Of String)
-        Public ReadOnly Property IsDisposed As Boolean
 
         Public Sub Begin(ByVal sortMode As SpriteSortMode, ByVal blendState As Object, ByVal samplerState As Object,
                          ByVal depthStencilState As Object, ByVal rasterizerState As Object, ByVal effect As Object)
-            If IsBegun Then Throw New InvalidOperationException("Begin was called twice without End.")
-            _SortMode = sortMode
-            _IsBegun = True
+            If m_IsBegun Then Throw New InvalidOperationException("Begin was called twice without End.")
+            m_IsBegun = True
             DrawnStrings.Clear()
         End Sub
 
         Public Sub [End]()
-            If Not IsBegun Then Throw New InvalidOperationException("End was called without Begin.")
-            _IsBegun = False
+            If Not m_IsBegun Then Throw New InvalidOperationException("End was called without Begin.")
+            m_IsBegun = False
         End Sub
 
         Public Sub DrawString(ByVal font As SpriteFont, ByVal text As String, ByVal position As SharpDX.Vector2, ByVal color As SharpDX.Color)
@@ -99,12 +74,11 @@ Namespace SharpDX.Toolkit.Graphics
                               ByVal effects As SpriteEffects, ByVal layerDepth As Single)
             If font Is Nothing Then Throw New ArgumentNullException("font")
             If text Is Nothing Then Throw New ArgumentNullException("text")
-            If Not IsBegun Then Throw New InvalidOperationException("DrawString was called outside Begin and End.")
+            If Not m_IsBegun Then Throw New InvalidOperationException("DrawString was called outside Begin and End.")
             DrawnStrings.Add(text)
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            _IsDisposed = True
         End Sub
     End Class
 
@@ -116,19 +90,16 @@ Namespace SharpDX.Toolkit.Graphics
         Private m_Bitmap As Bitmap
         Private m_Graphics As System.Drawing.Graphics
 
-        Private Sub New(ByVal data As Byte())
-            Me.Data = data
+        Private Sub New()
             m_Font = New Font("Arial", 16, GraphicsUnit.Pixel)
             m_Bitmap = New Bitmap(1, 1)
             m_Graphics = System.Drawing.Graphics.FromImage(m_Bitmap)
         End Sub
 
-        ''' <summary>The bytes of the font file.</summary>
-        Public ReadOnly Property Data As Byte()
-
         ''' <summary>Reads the file (FileNotFoundException when it is missing); any content is accepted.</summary>
         Public Shared Function Load(ByVal device As GraphicsDevice, ByVal fileName As String) As SpriteFont
-            Return New SpriteFont(File.ReadAllBytes(fileName))
+            File.ReadAllBytes(fileName)
+            Return New SpriteFont()
         End Function
 
         Public Function MeasureString(ByVal text As String) As SharpDX.Vector2
