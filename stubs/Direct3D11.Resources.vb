@@ -302,40 +302,41 @@ Namespace SharpDX.Direct3D11
 
 #Region " Views "
 
-    Public Class RenderTargetView
+    ''' <summary>Base of the views: each keeps the resource it views.</summary>
+    Public MustInherit Class ResourceView
         Inherits DeviceChild
 
-        Public Sub New(ByVal device As Device, ByVal resource As Resource)
+        Protected Sub New(ByVal device As Device, ByVal resource As Resource)
             MyBase.New(device)
             If resource Is Nothing Then Throw New ArgumentNullException("resource")
             Me.Resource = resource
         End Sub
 
         Public ReadOnly Property Resource As Resource
+    End Class
+
+    Public Class RenderTargetView
+        Inherits ResourceView
+
+        Public Sub New(ByVal device As Device, ByVal resource As Resource)
+            MyBase.New(device, resource)
+        End Sub
     End Class
 
     Public Class DepthStencilView
-        Inherits DeviceChild
+        Inherits ResourceView
 
         Public Sub New(ByVal device As Device, ByVal resource As Resource)
-            MyBase.New(device)
-            If resource Is Nothing Then Throw New ArgumentNullException("resource")
-            Me.Resource = resource
+            MyBase.New(device, resource)
         End Sub
-
-        Public ReadOnly Property Resource As Resource
     End Class
 
     Public Class ShaderResourceView
-        Inherits DeviceChild
+        Inherits ResourceView
 
         Public Sub New(ByVal device As Device, ByVal resource As Resource)
-            MyBase.New(device)
-            If resource Is Nothing Then Throw New ArgumentNullException("resource")
-            Me.Resource = resource
+            MyBase.New(device, resource)
         End Sub
-
-        Public ReadOnly Property Resource As Resource
 
         ''' <summary>
         ''' Reads the file (FileNotFoundException when it is missing) and makes a view of a texture of
