@@ -12,9 +12,9 @@ Public Class ViewerTests
         Dim graphics As DX11.Graphics.Graphics = viewer.Graphics
         Assert.True(viewer.MainForm.Visible)
         Assert.Equal(New Size(1024, 768), viewer.MainForm.ClientSize)
-        Assert.Equal(New Vector3(0, 0, -10), graphics.Camera.GetPosition())
-        Assert.Equal(-10.0F, graphics.Camera.PositionZG)
-        Assert.Equal(1.0F, graphics.Camera.FocusZG)
+        Assert.Equal(New Vector3(0, -15, 10), graphics.Camera.GetPosition())
+        Assert.Equal(10.0F, graphics.Camera.PositionZG)
+        Assert.Equal(0.0F, graphics.Camera.FocusZG)
         Assert.Equal(32.0F, graphics.Light.SpecularPower)
         Assert.NotNull(graphics.SpotLight)
         Assert.NotNull(graphics.LightShader)
@@ -110,58 +110,80 @@ Public Class ViewerTests
     <Fact>
     Public Sub MouseOrbitsPansWalksLiftsZoomsAndGoesHome()
         Dim viewer As DX11.System.System = StartViewer()
-        Dim camera As DX11.Graphics.Camera = viewer.Graphics.Camera
-        camera.SetPosition(10, 0, 5)
-        camera.SetFocus(0, 0, 0)
-        Dim distance As Single = (camera.GetPosition() - camera.GetFocus()).Length()
+        Assert.True(RunUntilClosed(viewer, Sub()
+            Dim form As Form = viewer.MainForm
+            Dim camera As DX11.Graphics.Camera = viewer.Graphics.Camera
+            Dim home As Vector3 = camera.GetPosition()
+            Dim homeFocus As Vector3 = camera.GetFocus()
+            Dim drag As Action(Of MouseButtons, Integer, Integer) =
+                Sub(button, dx, dy)
+                    Raise(form, "OnMouseDown", Mouse(button, 500, 400))
+                    Raise(form, "OnMouseMove", Mouse(button, 500 + dx, 400 + dy))
+                    Raise(form, "OnMouseUp", Mouse(button, 500 + dx, 400 + dy))
+                End Sub
+            ' The home view looks down at the floor, and 100 pixels of drag move a visible part of it.
+            Assert.True(home.Z > homeFocus.Z AndAlso home.Z > 0)
+            Dim stepOf100 As Single = CSng(100 * viewer.WalkStep)
+            Assert.InRange(stepOf100, 1.0F, 10.0F)
 
-        ' Orbit: a plain drag keeps the focus and the distance and moves the camera.
-        viewer.FormMouseDown(Nothing, Mouse(MouseButtons.None, 100, 100))
-        viewer.FormMouseMove(Nothing, Mouse(MouseButtons.None, 300, 150))
-        viewer.FormMouseUp(Nothing, Mouse(MouseButtons.None, 300, 150))
-        Assert.Equal(distance, (camera.GetPosition() - camera.GetFocus()).Length(), 3)
-        Assert.Equal(Vector3.Zero, camera.GetFocus())
-        Assert.NotEqual(10.0F, camera.PositionX)
+            ' Walk: a left drag upwards steps toward the focus along the ground, keeping the height.
+            Dim ahead As Vector3 = homeFocus - home
+            ahead.Z = 0
+            ahead.Normalize()
+            drag(MouseButtons.Left, 0, -100)
+            Assert.Equal("Walk", viewer.CurrentMouseMode)
+            Assert.True(Vector3.Distance(home + ahead * stepOf100, camera.GetPosition()) < 0.001)
+            Assert.True(Vector3.Distance(homeFocus + ahead * stepOf100, camera.GetFocus()) < 0.001)
 
-        ' Lift: a right drag upwards raises camera and focus along Z by WalkStep a pixel.
-        viewer.SetWalkStep(0.5)
-        Dim before As Vector3 = camera.GetPosition()
-        viewer.FormMouseDown(Nothing, Mouse(MouseButtons.Right, 100, 100))
-        viewer.FormMouseMove(Nothing, Mouse(MouseButtons.Right, 100, 90))
-        viewer.FormMouseUp(Nothing, Mouse(MouseButtons.Right, 100, 90))
-        Assert.Equal("Elevator", viewer.CurrentMouseMode)
-        Assert.Equal(before.Z + 5, camera.PositionZ, 3)
-        Assert.Equal(5.0F, camera.FocusZ, 3)
+            ' Lift: a right drag upwards raises camera and focus.
+            Dim before As Vector3 = camera.GetPosition()
+            Dim focus As Vector3 = camera.GetFocus()
+            drag(MouseButtons.Right, 0, -100)
+            Assert.Equal("Elevator", viewer.CurrentMouseMode)
+            Assert.Equal(before.Z + stepOf100, camera.PositionZ, 3)
+            Assert.Equal(focus.Z + stepOf100, camera.FocusZ, 3)
 
-        ' Walk: a left drag upwards steps toward the focus, keeping Z.
-        before = camera.GetPosition()
-        viewer.FormMouseDown(Nothing, Mouse(MouseButtons.Left, 100, 100))
-        viewer.FormMouseMove(Nothing, Mouse(MouseButtons.Left, 100, 96))
-        viewer.FormMouseUp(Nothing, Mouse(MouseButtons.Left, 100, 96))
-        Assert.Equal("Walk", viewer.CurrentMouseMode)
-        Assert.True((camera.GetPosition() - camera.GetFocus()).Length() < (before - camera.GetFocus()).Length() + 2)
-        Assert.Equal(before.Z, camera.PositionZ, 3)
+            ' Pan: a middle drag shifts the view centre and gives the mode back on release.
+            drag(MouseButtons.Middle, 80, 0)
+            Assert.Equal("Elevator", viewer.CurrentMouseMode)
+            Assert.Equal(80.0F / form.Width, viewer.Graphics.D3D.DX, 4)
 
-        ' Pan: a middle drag shifts the view centre and gives the mode back on release.
-        viewer.FormMouseDown(Nothing, Mouse(MouseButtons.Middle, 100, 100))
-        viewer.FormMouseMove(Nothing, Mouse(MouseButtons.Middle, 180, 100))
-        Assert.Equal("Pan", viewer.CurrentMouseMode)
-        viewer.FormMouseUp(Nothing, Mouse(MouseButtons.Middle, 180, 100))
-        Assert.Equal("Walk", viewer.CurrentMouseMode)
-        Assert.NotEqual(0.0F, viewer.Graphics.D3D.DX)
+            ' Orbit (Shift + middle): the focus and the distance stay, the camera goes around.
+            viewer.FixedMouseMode = True
+            viewer.CurrentMouseMode = "DynamicRotation"
+            before = camera.GetPosition()
+            focus = camera.GetFocus()
+            drag(MouseButtons.Middle, 150, 0)
+            Assert.Equal(focus, camera.GetFocus())
+            Assert.Equal((before - focus).Length(), (camera.GetPosition() - focus).Length(), 3)
+            Assert.True(Vector3.Distance(before, camera.GetPosition()) > 1)
 
-        ' Wheel: one notch toward the user widens the view by 1.1, one away narrows it back.
-        Dim zoom As Single = viewer.ZoomFactor
-        viewer.FormMouseWheel(Nothing, Mouse(MouseButtons.None, 512, 384, -120))
-        Assert.Equal(zoom * 1.1F, viewer.ZoomFactor, 4)
-        viewer.FormMouseWheel(Nothing, Mouse(MouseButtons.None, 512, 384, 120))
-        Assert.Equal(zoom, viewer.ZoomFactor, 4)
+            ' Turn (Shift + left): 90 pixels turn the focus a quarter around the standing camera.
+            viewer.CurrentMouseMode = "Rotate"
+            before = camera.GetPosition()
+            Dim was As Vector3 = camera.GetFocus() - before
+            drag(MouseButtons.Left, 90, 0)
+            Assert.Equal(before, camera.GetPosition())
+            Dim now As Vector3 = camera.GetFocus() - before
+            Assert.Equal(was.Z, now.Z)
+            was.Z = 0
+            now.Z = 0
+            Assert.Equal(was.Length(), now.Length(), 3)
+            Assert.Equal(0, Vector3.Dot(was, now), 2)
+            viewer.FixedMouseMode = False
 
-        ' Double-click: back to the home view.
-        viewer.FormMouseDoubleClick(viewer.MainForm, Mouse(MouseButtons.Left, 10, 10))
-        Assert.Equal(New Vector3(0, 0, -10), camera.GetPosition())
-        Assert.Equal(New Vector3(0, 0, 1), camera.GetFocus())
-        Assert.Equal(0.0F, viewer.Graphics.D3D.DX)
+            ' Wheel: one notch toward the user widens the view by 1.1.
+            Dim zoom As Single = viewer.ZoomFactor
+            Raise(form, "OnMouseWheel", Mouse(MouseButtons.None, 500, 400, -120))
+            Assert.Equal(zoom * 1.1F, viewer.ZoomFactor, 4)
+
+            ' Double-click: back to the home view.
+            Raise(form, "OnMouseDoubleClick", Mouse(MouseButtons.Left, 10, 10))
+            Assert.Equal(home, camera.GetPosition())
+            Assert.Equal(homeFocus, camera.GetFocus())
+            Assert.Equal(0.0F, viewer.Graphics.D3D.DX)
+            form.Close()
+        End Sub))
         viewer.Shutdown()
     End Sub
 
