@@ -31,16 +31,14 @@ Namespace SharpDX.D3DCompiler
         End Sub
     End Class
 
-    ''' <summary>A compiled shader: its SPIR-V bytes in Data, with the profile it was compiled for.</summary>
+    ''' <summary>A compiled shader; it keeps the profile it was compiled for.</summary>
     Public Class ShaderBytecode
         Implements IDisposable
 
-        Friend Sub New(ByVal data As Byte(), ByVal profile As String)
-            Me.Data = data
+        Friend Sub New(ByVal profile As String)
             Me.Profile = profile
         End Sub
 
-        Public ReadOnly Property Data As Byte()
         Public ReadOnly Property Profile As String
 
         ''' <summary>
@@ -89,15 +87,11 @@ Namespace SharpDX.D3DCompiler
                 End Try
 
                 Dim failed As Boolean = exitCode <> 0 OrElse output.IndexOf("Entry point not found", StringComparison.OrdinalIgnoreCase) >= 0
-                Dim data As Byte() = Nothing
-                If Not failed Then
-                    data = File.ReadAllBytes(outFile)
-                    failed = data.Length = 0
-                End If
+                If Not failed Then failed = New FileInfo(outFile).Length = 0
                 If failed Then
                     Throw New CompilationException(fileName & " (" & entryPoint & ", " & profile & "): " & output.Trim())
                 End If
-                Return New ShaderBytecode(data, profile)
+                Return New ShaderBytecode(profile)
             Finally
                 If File.Exists(outFile) Then File.Delete(outFile)
             End Try

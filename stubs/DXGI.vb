@@ -178,9 +178,6 @@ Namespace SharpDX.DXGI
             Me.Description = description
         End Sub
 
-        ''' <summary>The SharpDX.Direct3D11.Device made with it.</summary>
-        Friend Device As Object
-
         Public ReadOnly Property Description As SwapChainDescription
         Public ReadOnly Property PresentCount As Integer
         Public ReadOnly Property IsDisposed As Boolean

@@ -1,7 +1,7 @@
 ' Stand-in for SharpDX's SharpDX.Direct3D11 namespace: the device context and its pipeline stages.
 ' Direct3D is the renderer and the device, which these Linux machines lack; this file is written
 ' from the project's callers, and only what they call is here. The context keeps what is bound so
-' that it can be read back; draws and clears draw nothing.
+' that it can be read back; draws draw nothing, and clearing a target fills its pixels.
 
 Imports System.Runtime.InteropServices
 
@@ -30,11 +30,6 @@ Namespace SharpDX.Direct3D11
     Public Class DeviceContext
         Implements IDisposable
 
-        Friend Sub New(ByVal device As Device)
-            Me.Device = device
-        End Sub
-
-        Public ReadOnly Property Device As Device
         Public ReadOnly Property InputAssembler As New InputAssemblerStage()
         Public ReadOnly Property OutputMerger As New OutputMergerStage()
         Public ReadOnly Property Rasterizer As New RasterizerStage()
@@ -43,14 +38,38 @@ Namespace SharpDX.Direct3D11
 
         ''' <summary>Sum of the index counts given to DrawIndexed.</summary>
         Public ReadOnly Property DrawnIndexCount As Long
-        Public ReadOnly Property IsDisposed As Boolean
 
         Public Sub ClearDepthStencilView(ByVal view As DepthStencilView, ByVal flags As DepthStencilClearFlags, ByVal depth As Single, ByVal stencil As Byte)
             If view Is Nothing Then Throw New ArgumentNullException("view")
         End Sub
 
+        ''' <summary>
+        ''' Fills the target texture with the colour, four bytes a pixel in the order of its format
+        ''' (B8G8R8A8, else R8G8B8A8), each channel rounded to a byte.
+        ''' </summary>
         Public Sub ClearRenderTargetView(ByVal view As RenderTargetView, ByVal color As SharpDX.Color4)
             If view Is Nothing Then Throw New ArgumentNullException("view")
+            Dim target As Texture2D = TryCast(view.Resource, Texture2D)
+            If target Is Nothing Then Return
+            Dim desc As Texture2DDescription = target.Description
+            Dim pixel As Single() = {color.Red, color.Green, color.Blue, color.Alpha}
+            If desc.Format = SharpDX.DXGI.Format.B8G8R8A8_UNorm Then pixel = {color.Blue, color.Green, color.Red, color.Alpha}
+            target.m_RowPitch = desc.Width * 4
+            If target.m_Data Is Nothing OrElse target.m_Data.Length <> target.m_RowPitch * desc.Height Then
+                target.m_Data = New Byte(target.m_RowPitch * desc.Height - 1) {}
+            End If
+            Dim data As Byte() = target.m_Data
+            If data.Length = 0 Then Return
+            For i As Integer = 0 To 3
+                data(i) = CByte(Math.Round(Math.Min(Math.Max(pixel(i), 0.0F), 1.0F) * 255))
+            Next
+            ' Doubles the filled part until the whole texture holds the pixel.
+            Dim filled As Integer = 4
+            While filled < data.Length
+                Dim count As Integer = Math.Min(filled, data.Length - filled)
+                Array.Copy(data, 0, data, filled, count)
+                filled += count
+            End While
         End Sub
 
         ''' <summary>Draws nothing (there is no renderer); counts the indices.</summary>
@@ -94,7 +113,6 @@ Namespace SharpDX.Direct3D11
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            _IsDisposed = True
         End Sub
     End Class
 
@@ -116,12 +134,10 @@ Namespace SharpDX.Direct3D11
 
     Public Class OutputMergerStage
         Public ReadOnly Property RenderTargetView As RenderTargetView
-        Public ReadOnly Property DepthStencilView As DepthStencilView
         Public Property DepthStencilState As DepthStencilState
         Public ReadOnly Property BlendState As BlendState
 
         Public Sub SetTargets(ByVal depthStencilView As DepthStencilView, ByVal renderTargetView As RenderTargetView)
-            _DepthStencilView = depthStencilView
             _RenderTargetView = renderTargetView
         End Sub
 

@@ -1,6 +1,6 @@
 ' Stand-in for SharpDX's SharpDX.Direct3D11 namespace: devices, resources and views. Direct3D is the
 ' renderer and the device, which these Linux machines lack; this file is written from the project's
-' callers, and only what they call is here. Resources and views keep their descriptions and data.
+' callers, and only what they call is here. Textures keep their descriptions, resources their data.
 
 Imports System.Drawing
 Imports System.Drawing.Imaging
@@ -45,8 +45,6 @@ Namespace SharpDX.Direct3D11
     End Enum
 
     Public Enum ImageFileFormat
-        Bmp = 0
-        Jpg = 1
         Png = 3
     End Enum
 
@@ -91,14 +89,8 @@ Namespace SharpDX.Direct3D11
     End Structure
 
     Public Structure VertexBufferBinding
-        Public Buffer As Buffer
-        Public Stride As Integer
-        Public Offset As Integer
-
+        ''' <summary>Nothing reads the bound buffers back, so the binding keeps nothing.</summary>
         Public Sub New(ByVal buffer As Buffer, ByVal stride As Integer, ByVal offset As Integer)
-            Me.Buffer = buffer
-            Me.Stride = stride
-            Me.Offset = offset
         End Sub
     End Structure
 
@@ -106,19 +98,11 @@ Namespace SharpDX.Direct3D11
 
 #Region " Device "
 
-    ''' <summary>Anything made by a Device: it keeps the device and can be disposed more than once.</summary>
+    ''' <summary>Anything made by a Device; it can be disposed more than once.</summary>
     Public MustInherit Class DeviceChild
         Implements IDisposable
 
-        Protected Sub New(ByVal device As Device)
-            Me.Device = device
-        End Sub
-
-        Public ReadOnly Property Device As Device
-        Public ReadOnly Property IsDisposed As Boolean
-
         Public Overridable Sub Dispose() Implements IDisposable.Dispose
-            _IsDisposed = True
         End Sub
     End Class
 
@@ -127,7 +111,7 @@ Namespace SharpDX.Direct3D11
         Implements IDisposable
 
         Private Sub New()
-            ImmediateContext = New DeviceContext(Me)
+            ImmediateContext = New DeviceContext()
         End Sub
 
         Public ReadOnly Property ImmediateContext As DeviceContext
@@ -144,7 +128,6 @@ Namespace SharpDX.Direct3D11
                                               ByRef swapChain As SharpDX.DXGI.SwapChain)
             device = New Device()
             swapChain = New SharpDX.DXGI.SwapChain(desc)
-            swapChain.Device = device
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -162,10 +145,6 @@ Namespace SharpDX.Direct3D11
 
         Friend m_Data As Byte()
         Friend m_MapHandle As GCHandle
-
-        Protected Sub New(ByVal device As Device)
-            MyBase.New(device)
-        End Sub
 
         Public ReadOnly Property Data As Byte()
             Get
@@ -186,23 +165,18 @@ Namespace SharpDX.Direct3D11
             desc.SampleDescription = sc.SampleDescription
             desc.Usage = ResourceUsage.Default
             desc.BindFlags = BindFlags.RenderTarget
-            Return CType(CObj(New Texture2D(CType(swapChain.Device, Device), desc)), T)
+            Return CType(CObj(New Texture2D(Nothing, desc)), T)
         End Function
 
         ''' <summary>
-        ''' Writes the texture as an image of its Width x Height. Nothing is rendered here, so the
-        ''' image is blank unless the texture holds R8G8B8A8 or B8G8R8A8 pixel data.
+        ''' Writes the texture as a PNG image of its Width x Height. Nothing is drawn here, so the
+        ''' image holds the colour the texture was last cleared to (through CopyResource), or is
+        ''' blank when the texture holds no R8G8B8A8 or B8G8R8A8 pixel data.
         ''' </summary>
         Public Shared Sub ToFile(ByVal context As DeviceContext, ByVal resource As Resource, ByVal format As ImageFileFormat, ByVal fileName As String)
             Dim tex As Texture2D = TryCast(resource, Texture2D)
             If tex Is Nothing Then Throw New ArgumentException("Only a Texture2D can be saved.", "resource")
-            Dim imageFormat As ImageFormat
-            Select Case format
-                Case ImageFileFormat.Bmp : imageFormat = ImageFormat.Bmp
-                Case ImageFileFormat.Jpg : imageFormat = ImageFormat.Jpeg
-                Case ImageFileFormat.Png : imageFormat = ImageFormat.Png
-                Case Else : Throw New NotSupportedException("The stand-in cannot write " & format.ToString() & " files.")
-            End Select
+            If format <> ImageFileFormat.Png Then Throw New NotSupportedException("The stand-in writes PNG files only.")
             Dim desc As Texture2DDescription = tex.Description
             Using bmp As New Bitmap(desc.Width, desc.Height, PixelFormat.Format32bppArgb)
                 Dim swapRB As Boolean = (desc.Format = SharpDX.DXGI.Format.R8G8B8A8_UNorm)
@@ -226,7 +200,7 @@ Namespace SharpDX.Direct3D11
                         bmp.UnlockBits(bits)
                     End Try
                 End If
-                bmp.Save(fileName, imageFormat)
+                bmp.Save(fileName, ImageFormat.Png)
             End Using
         End Sub
 
@@ -242,13 +216,9 @@ Namespace SharpDX.Direct3D11
 
         ''' <summary>Makes a zeroed buffer of SizeInBytes bytes; a size of 0 or less throws, as Direct3D does.</summary>
         Public Sub New(ByVal device As Device, ByVal description As BufferDescription)
-            MyBase.New(device)
             If description.SizeInBytes <= 0 Then Throw New ArgumentException("SizeInBytes must be greater than 0.", "description")
-            Me.Description = description
             m_Data = New Byte(description.SizeInBytes - 1) {}
         End Sub
-
-        Public ReadOnly Property Description As BufferDescription
 
         ''' <summary>Makes a Default buffer holding a copy of the array's bytes.</summary>
         Public Shared Function Create(Of T As Structure)(ByVal device As Device, ByVal bindFlags As BindFlags, ByVal data() As T) As Buffer
@@ -273,7 +243,6 @@ Namespace SharpDX.Direct3D11
         Inherits Resource
 
         Public Sub New(ByVal device As Device, ByVal description As Texture2DDescription)
-            MyBase.New(device)
             Me.Description = description
         End Sub
 
@@ -306,8 +275,7 @@ Namespace SharpDX.Direct3D11
     Public MustInherit Class ResourceView
         Inherits DeviceChild
 
-        Protected Sub New(ByVal device As Device, ByVal resource As Resource)
-            MyBase.New(device)
+        Protected Sub New(ByVal resource As Resource)
             If resource Is Nothing Then Throw New ArgumentNullException("resource")
             Me.Resource = resource
         End Sub
@@ -319,7 +287,7 @@ Namespace SharpDX.Direct3D11
         Inherits ResourceView
 
         Public Sub New(ByVal device As Device, ByVal resource As Resource)
-            MyBase.New(device, resource)
+            MyBase.New(resource)
         End Sub
     End Class
 
@@ -327,7 +295,7 @@ Namespace SharpDX.Direct3D11
         Inherits ResourceView
 
         Public Sub New(ByVal device As Device, ByVal resource As Resource)
-            MyBase.New(device, resource)
+            MyBase.New(resource)
         End Sub
     End Class
 
@@ -335,7 +303,7 @@ Namespace SharpDX.Direct3D11
         Inherits ResourceView
 
         Public Sub New(ByVal device As Device, ByVal resource As Resource)
-            MyBase.New(device, resource)
+            MyBase.New(resource)
         End Sub
 
         ''' <summary>

@@ -1,6 +1,7 @@
 ' Stand-in for SharpDX's SharpDX.Direct3D11 namespace: render states, shaders and input layouts.
 ' Direct3D is the renderer and the device, which these Linux machines lack; this file is written
-' from the project's callers, and only what they call is here. Each object keeps its description.
+' from the project's callers, and only what they call is here. Only the rasterizer state keeps its
+' description, which the project reads back.
 
 Namespace SharpDX.Direct3D11
 
@@ -113,13 +114,6 @@ Namespace SharpDX.Direct3D11
         Public Sub New()
             RenderTarget = New RenderTargetBlendDescription(7) {}
         End Sub
-
-        ''' <summary>A copy with its own RenderTarget array.</summary>
-        Public Function Clone() As BlendStateDescription
-            Dim copy As BlendStateDescription = CType(MemberwiseClone(), BlendStateDescription)
-            copy.RenderTarget = CType(RenderTarget.Clone(), RenderTargetBlendDescription())
-            Return copy
-        End Function
     End Class
 
     Public Structure SamplerStateDescription
@@ -138,24 +132,10 @@ Namespace SharpDX.Direct3D11
     Public Structure InputElement
         Public Const AppendAligned As Integer = -1
 
-        Public SemanticName As String
-        Public SemanticIndex As Integer
-        Public Format As SharpDX.DXGI.Format
-        Public AlignedByteOffset As Integer
-        Public Slot As Integer
-        Public Classification As InputClassification
-        Public InstanceDataStepRate As Integer
-
+        ''' <summary>The input layout reads no element back, so the element keeps nothing.</summary>
         Public Sub New(ByVal semanticName As String, ByVal semanticIndex As Integer, ByVal format As SharpDX.DXGI.Format,
                        ByVal alignedByteOffset As Integer, ByVal slot As Integer,
                        ByVal classification As InputClassification, ByVal stepRate As Integer)
-            Me.SemanticName = semanticName
-            Me.SemanticIndex = semanticIndex
-            Me.Format = format
-            Me.AlignedByteOffset = alignedByteOffset
-            Me.Slot = slot
-            Me.Classification = classification
-            Me.InstanceDataStepRate = stepRate
         End Sub
     End Structure
 
@@ -167,53 +147,32 @@ Namespace SharpDX.Direct3D11
         Inherits DeviceChild
 
         Public Sub New(ByVal device As Device, ByVal description As DepthStencilStateDescription)
-            MyBase.New(device)
-            Me.Description = description
         End Sub
-
-        Public ReadOnly Property Description As DepthStencilStateDescription
     End Class
 
     Public Class RasterizerState
         Inherits DeviceChild
 
         Public Sub New(ByVal device As Device, ByVal description As RasterizerStateDescription)
-            MyBase.New(device)
             Me.Description = description
         End Sub
 
         Public ReadOnly Property Description As RasterizerStateDescription
     End Class
 
-    ''' <summary>Keeps its own copy of the description, so later changes to the caller's one do not reach it.</summary>
     Public Class BlendState
         Inherits DeviceChild
 
-        Private ReadOnly m_Description As BlendStateDescription
-
         Public Sub New(ByVal device As Device, ByVal description As BlendStateDescription)
-            MyBase.New(device)
             If description Is Nothing Then Throw New ArgumentNullException("description")
-            m_Description = description.Clone()
         End Sub
-
-        ''' <summary>Returns a copy each time.</summary>
-        Public ReadOnly Property Description As BlendStateDescription
-            Get
-                Return m_Description.Clone()
-            End Get
-        End Property
     End Class
 
     Public Class SamplerState
         Inherits DeviceChild
 
         Public Sub New(ByVal device As Device, ByVal description As SamplerStateDescription)
-            MyBase.New(device)
-            Me.Description = description
         End Sub
-
-        Public ReadOnly Property Description As SamplerStateDescription
     End Class
 
 #End Region 'States
@@ -225,7 +184,6 @@ Namespace SharpDX.Direct3D11
         Inherits DeviceChild
 
         Public Sub New(ByVal device As Device, ByVal bytecode As SharpDX.D3DCompiler.ShaderBytecode)
-            MyBase.New(device)
             If bytecode Is Nothing Then Throw New ArgumentNullException("bytecode")
             If Not bytecode.Profile.StartsWith("vs_", StringComparison.OrdinalIgnoreCase) Then
                 Throw New ArgumentException("Not vertex shader bytecode: " & bytecode.Profile, "bytecode")
@@ -238,7 +196,6 @@ Namespace SharpDX.Direct3D11
         Inherits DeviceChild
 
         Public Sub New(ByVal device As Device, ByVal bytecode As SharpDX.D3DCompiler.ShaderBytecode)
-            MyBase.New(device)
             If bytecode Is Nothing Then Throw New ArgumentNullException("bytecode")
             If Not bytecode.Profile.StartsWith("ps_", StringComparison.OrdinalIgnoreCase) Then
                 Throw New ArgumentException("Not pixel shader bytecode: " & bytecode.Profile, "bytecode")
@@ -251,7 +208,6 @@ Namespace SharpDX.Direct3D11
         Inherits DeviceChild
 
         Public Sub New(ByVal device As Device, ByVal signature As SharpDX.D3DCompiler.ShaderSignature, ByVal elements() As InputElement)
-            MyBase.New(device)
             If signature Is Nothing Then Throw New ArgumentNullException("signature")
             If elements Is Nothing OrElse elements.Length = 0 Then Throw New ArgumentException("An input layout needs at least one element.", "elements")
         End Sub

@@ -20,15 +20,9 @@ Namespace SharpDX.Toolkit.Graphics
     Public Class GraphicsDevice
         Implements IDisposable
 
-        Private Sub New(ByVal device As SharpDX.Direct3D11.Device)
-            Me.Device = device
-        End Sub
-
-        Public ReadOnly Property Device As SharpDX.Direct3D11.Device
-
         Public Shared Function [New](ByVal device As SharpDX.Direct3D11.Device) As GraphicsDevice
             If device Is Nothing Then Throw New ArgumentNullException("device")
-            Return New GraphicsDevice(device)
+            Return New GraphicsDevice()
         End Function
 
         ''' <summary>Nothing is drawn, so the viewports are not kept.</summary>

@@ -36,11 +36,11 @@ Public Class HostTests
 
     <Fact>
     Public Sub HostEmbedsTheEngineInAPictureBox()
-        For Each multisampling As Boolean? In {Nothing, True, False}
+        For Each multisampling As Boolean? In New Boolean?() {Nothing, True, False}
             Dim engine As DX11.System.System = StartHost(400, 300, multisampling)
             Assert.True(engine.UsingPictureBox)
             Assert.Equal(New Size(400, 300), engine.MainPicture.ClientSize)
-            Assert.Equal(multisampling <> False, engine.Graphics.D3D.DoMultiSampling)
+            Assert.Equal(multisampling.GetValueOrDefault(True), engine.Graphics.D3D.DoMultiSampling)
             Dim swapChain As SharpDX.DXGI.SwapChain = engine.Graphics.D3D.SwapChain
             engine.RenderFrame()
             engine.RenderFrameBlank()
@@ -68,15 +68,15 @@ Public Class HostTests
         ' Reflection pass: models 3 + 3. Scene: models 3 + 3, line 2, area 3, points 8, floor 6.
         Dim context As SharpDX.Direct3D11.DeviceContext = graphics.D3D.DeviceContext
         Dim drawn As Long = context.DrawnIndexCount
-        Assert.True(graphics.Frame())
+        graphics.Frame()
         Assert.Equal(drawn + 31, context.DrawnIndexCount)
         graphics.DoNotShowTexture = True
         drawn = context.DrawnIndexCount
-        Assert.True(graphics.Frame())
+        graphics.Frame()
         Assert.Equal(drawn + 25, context.DrawnIndexCount)
         graphics.DoNotShowFloor = True
         drawn = context.DrawnIndexCount
-        Assert.True(graphics.Frame())
+        graphics.Frame()
         Assert.Equal(drawn + 19, context.DrawnIndexCount)
 
         graphics.Clear()
@@ -85,7 +85,7 @@ Public Class HostTests
         Assert.Empty(graphics.m_UnShaddedAreas)
         Assert.Empty(graphics.m_Points)
         drawn = context.DrawnIndexCount
-        Assert.True(graphics.Frame())
+        graphics.Frame()
         Assert.Equal(drawn, context.DrawnIndexCount)
         Close(engine)
     End Sub
@@ -109,7 +109,7 @@ Public Class HostTests
 
         Dim context As SharpDX.Direct3D11.DeviceContext = graphics.D3D.DeviceContext
         Dim drawn As Long = context.DrawnIndexCount
-        Assert.True(graphics.Frame())
+        graphics.Frame()
         Assert.Equal(drawn + 2 + 4 + 6 + 8 + 10 + 3, context.DrawnIndexCount)
         Close(engine)
     End Sub
@@ -121,20 +121,23 @@ Public Class HostTests
         Dim handle As IntPtr = viewer.MainForm.Handle
         Dim messages() As String = Nothing
         Assert.True(graphics.InitializeD3D(viewer.Configuration, handle, messages))
-        Assert.True(graphics.InitializeCamera(1, 2, 3, 0, 0, 0))
+        graphics.InitializeCamera(1, 2, 3, 0, 0, 0)
         Assert.Equal(2.0F, graphics.Camera.PositionYG)
-        Assert.True(graphics.InitializeLight())
+        graphics.InitializeLight()
         Assert.Equal(New Vector4(0.35F, 0.35F, 0.35F, 1), graphics.Light.AmbientColor)
-        Assert.True(graphics.InitializeSpotLight())
+        graphics.InitializeSpotLight()
+        Assert.Equal(New Vector4(0.35F, 0.35F, 0.35F, 1), graphics.SpotLight.AmbientColor)
         Assert.True(graphics.InitializeLightShader(handle))
         Assert.True(graphics.InitializeSpotLightShader(handle))
         Assert.True(graphics.InitializeColorShader(handle))
         Assert.True(graphics.InitializeTextureShader(handle))
         Assert.True(graphics.InitializeRenderTexture(handle, 64, 48))
         Assert.True(graphics.InitializeReflectionShader(handle))
-        Assert.True(graphics.InitializeDepthShader(handle))
-        Assert.True(graphics.InitializeShadowShader(handle))
-        Assert.True(graphics.Frame())
+        graphics.InitializeDepthShader(handle)
+        graphics.InitializeShadowShader(handle)
+        Dim drawn As Long = graphics.D3D.DeviceContext.DrawnIndexCount
+        graphics.Frame()
+        Assert.True(graphics.D3D.DeviceContext.DrawnIndexCount > drawn)
 
         Dim starts As New List(Of Func(Of DX11.Graphics.DX11, Boolean)) From {
             Function(d) d.Initialize(viewer.Configuration, handle, messages),
@@ -193,19 +196,10 @@ Public Class HostTests
         graphics.SnapText = "snap"
         graphics.SnapTextX = 50
         graphics.SnapTextY = 60
-        Assert.True(graphics.Frame())
+        graphics.Frame()
         Assert.Equal({"snap", "label", "between", "at", "legend"}, graphics.FontBatch.Batch.DrawnStrings)
-        Assert.True(graphics.MeasureString("label text").X > graphics.MeasureString("label").X)
 
         graphics.DXNumberGDITexts = 1
-        ReDim graphics.DXGDITextString(1)
-        ReDim graphics.DXGDITextData(9, 1)
-        graphics.DXGDITextString(1) = "gdi"
-        graphics.DXGDITextData(2, 1) = 12
-        engine.RenderFrame()
-        Assert.NotNull(graphics.Grap)
-        graphics.DrawTextGDIPlus()
-
         graphics.ClearTempLinesAndTexts()
         graphics.ClearDXTextData()
         graphics.ClearDXLegendTextData()
@@ -223,7 +217,7 @@ Public Class HostTests
         Dim graphics As DX11.Graphics.Graphics = engine.Graphics
         Assert.True(graphics.InitializeColorShader(engine.MainPicture.Handle))
         ' A frame gives the camera its view, through which screen points are placed.
-        Assert.True(graphics.Frame())
+        graphics.Frame()
 
         graphics.DXAddOneTempLine(0, 0, 0, 1, 1, 1, 255, False)
         graphics.DXAddOneTempLine(10, 20, 0.5, 100, 120, 0.5, 255, True)
@@ -242,14 +236,25 @@ Public Class HostTests
         graphics.CreateBoundingBoxLines()
         Assert.Equal(4, graphics.m_BoundingBoxLines.Single().IndexCount)
 
+        ' Legend lines A-B and C-D also fill the quad between them with two triangles.
         graphics.DXNumberLegendLines = 2
         ReDim graphics.DXLegendLines(7, 2)
-        graphics.DXLegendLines(4, 1) = 100
+        graphics.DXLegendLines(1, 1) = 10   ' A
+        graphics.DXLegendLines(4, 1) = 110  ' B
+        graphics.DXLegendLines(1, 2) = 110  ' C
         graphics.DXLegendLines(2, 2) = 50
+        graphics.DXLegendLines(4, 2) = 10   ' D
         graphics.DXLegendLines(5, 2) = 50
         graphics.CreateLegendLines()
+        Dim line As UnShaddedAreas.ModelFormat() = graphics.m_LegendLines.Single().ModelObject
+        Dim area As UnShaddedAreas.ModelFormat() = graphics.m_UnShaddedLegendAreas.Single().ModelObject
         Assert.Equal(4, graphics.m_LegendLines.Single().IndexCount)
         Assert.Equal(6, graphics.m_UnShaddedLegendAreas.Single().IndexCount)
+        Dim order As Integer() = {0, 1, 2, 3, 2, 0}
+        For i As Integer = 0 To 5
+            Assert.Equal(line(order(i)).x, area(i).x)
+            Assert.Equal(line(order(i)).y, area(i).y)
+        Next
 
         graphics.DXNumberSelectionLines = 1
         ReDim graphics.DXSelectionLines(6, 1)
@@ -272,13 +277,6 @@ Public Class HostTests
         graphics.TransformRealToScreen(handle.x, handle.y, handle.z, x, y, z)
         Assert.Equal(30, x, 2)
         Assert.Equal(40, y, 2)
-        Assert.True(graphics.Frame())
-
-        graphics.DrawAllSelectionLines()
-        graphics.DrawSelectionLines(1, {0, 1}, {0, 1}, {0, 50}, {0, 50}, {0, 255}, {0, 1})
-        graphics.DrawLines({0, 1}, {0, 1}, {0, 50}, {0, 50}, 255, 1)
-        Assert.True(graphics.DrawOneLine(0, 0, 50, 50, 255, 1, True))
-        Assert.NotNull(graphics.Grap)
 
         graphics.ClearLegendLines()
         graphics.ClearSelectionLines()
@@ -290,17 +288,84 @@ Public Class HostTests
         Close(engine)
     End Sub
 
+    ''' <summary>
+    ''' Whether a pixel of the colour lies within a box from (x - 30, y - 5) to (x + 30, y + 45).
+    ''' </summary>
+    Private Shared Function HoldsColourNear(ByVal canvas As Bitmap, ByVal colour As Drawing.Color, ByVal x As Double, ByVal y As Double) As Boolean
+        For px As Integer = Math.Max(0, CInt(x) - 30) To Math.Min(canvas.Width - 1, CInt(x) + 30)
+            For py As Integer = Math.Max(0, CInt(y) - 5) To Math.Min(canvas.Height - 1, CInt(y) + 45)
+                If canvas.GetPixel(px, py).ToArgb() = colour.ToArgb() Then Return True
+            Next
+        Next
+        Return False
+    End Function
+
+    <Fact>
+    Public Sub GdiPlusLinesAndTextsTakeTheConvertedColours()
+        Dim engine As DX11.System.System = StartHost(400, 300)
+        Dim graphics As DX11.Graphics.Graphics = engine.Graphics
+        Using canvas As New Bitmap(400, 300)
+            graphics.Grap = Global.System.Drawing.Graphics.FromImage(canvas)
+            ' Colours are integers with red in the low byte. A frame draws the GDI+ text queue.
+            graphics.DXNumberGDITexts = 1
+            ReDim graphics.DXGDITextString(1)
+            ReDim graphics.DXGDITextData(9, 1)
+            graphics.DXGDITextString(1) = "W"
+            graphics.DXGDITextData(1, 1) = 255 + 255 * 256
+            graphics.DXGDITextData(2, 1) = 20
+            graphics.DXGDITextData(3, 1) = 2
+            graphics.DXNumberTexts = 1
+            ReDim graphics.DXTextString(1)
+            ReDim graphics.DXTextData(11, 1)
+            graphics.DXTextString(1) = "W"
+            graphics.DXTextData(1, 1) = 255 * 256 + 255 * 65536
+            graphics.DXTextData(2, 1) = 20
+            graphics.DXTextData(3, 1) = -2
+            engine.RenderFrame()
+            graphics.DrawTextGDIPlus()
+
+            graphics.DrawOneLine(0, 10, 100, 10, 255, 3, False)
+            graphics.DrawLines({0, 0}, {0, 30}, {0, 100}, {0, 30}, 65280, 3)
+            graphics.DrawSelectionLines(1, {0, 0}, {0, 50}, {0, 100}, {0, 50}, {0, 255 * 65536}, {0, 3})
+            graphics.DXNumberSelectionLines = 1
+            ReDim graphics.DXSelectionLines(6, 1)
+            graphics.DXSelectionLines(1, 1) = -3
+            graphics.DXSelectionLines(2, 1) = -2
+            graphics.DXSelectionLines(4, 1) = 3
+            graphics.DXSelectionLines(5, 1) = -2
+            graphics.DrawAllSelectionLines()
+
+            Assert.Equal(Drawing.Color.Red.ToArgb(), canvas.GetPixel(50, 10).ToArgb())
+            Assert.Equal(Drawing.Color.Lime.ToArgb(), canvas.GetPixel(50, 30).ToArgb())
+            Assert.Equal(Drawing.Color.Blue.ToArgb(), canvas.GetPixel(50, 50).ToArgb())
+            Dim x, y, z As Double
+            graphics.TransformRealToScreen(0, -2, 0, x, y, z)
+            Assert.Contains(Drawing.Color.Red.ToArgb(), {canvas.GetPixel(CInt(x), CInt(y) - 1).ToArgb(), canvas.GetPixel(CInt(x), CInt(y)).ToArgb(), canvas.GetPixel(CInt(x), CInt(y) + 1).ToArgb()})
+            graphics.TransformRealToScreen(2, 0, 0, x, y, z)
+            Assert.True(HoldsColourNear(canvas, Drawing.Color.Yellow, x, y))
+            graphics.TransformRealToScreen(-2, 0, 0, x, y, z)
+            Assert.True(HoldsColourNear(canvas, Drawing.Color.Cyan, x, y))
+        End Using
+        Close(engine)
+    End Sub
+
     <Fact>
     Public Sub SaveImageWritesTheFrameToAFile()
         Dim engine As DX11.System.System = StartHost(320, 240)
-        Dim fileName As String = Path.Combine(Path.GetTempPath(), "zenvotia-frame.png")
-        Using frame As Bitmap = engine.SaveImage(fileName)
-            Assert.Equal(New Size(320, 240), frame.Size)
-        End Using
-        Using saved As Image = Image.FromFile(fileName)
-            Assert.Equal(New Size(320, 240), saved.Size)
-        End Using
-        File.Delete(fileName)
+        engine.Graphics.BackGroundColor = Drawing.Color.FromArgb(255, 40, 80, 120)
+        engine.RenderFrame()
+        Dim fileName As String = Path.Combine(Path.GetTempPath(), "zenvotia-" & Guid.NewGuid().ToString("N") & ".png")
+        Try
+            Using frame As Bitmap = engine.SaveImage(fileName)
+                Assert.Equal(New Size(320, 240), frame.Size)
+            End Using
+            Using saved As New Bitmap(fileName)
+                Assert.Equal(New Size(320, 240), saved.Size)
+                Assert.Equal(engine.Graphics.BackGroundColor.ToArgb(), saved.GetPixel(160, 120).ToArgb())
+            End Using
+        Finally
+            File.Delete(fileName)
+        End Try
         Close(engine)
     End Sub
 

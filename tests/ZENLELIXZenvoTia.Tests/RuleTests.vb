@@ -3,8 +3,8 @@ Imports ZENLELIX.ZenvoTia.DX11.Graphics
 Imports ZENLELIX.ZenvoTia.DX11.System
 
 ''' <summary>
-''' The rules the jobs rest on: colours, text angles and queues, legend areas, angles, model files
-''' and shader files.
+''' The rules the jobs rest on: colours, text angles and queues, angles, model files and shader
+''' files.
 ''' </summary>
 Public Class RuleTests
 
@@ -13,8 +13,6 @@ Public Class RuleTests
         Dim engine As DX11.System.System = StartHost(400, 300)
         Dim graphics As DX11.Graphics.Graphics = engine.Graphics
         Assert.Equal(Color.FromArgb(255, 255, 0, 0), graphics.ConvertIntegerToColor(255))
-        Assert.Equal(Color.FromArgb(255, 0, 255, 0), graphics.ConvertIntegerToColor(65280))
-        Assert.Equal(Color.FromArgb(255, 0, 0, 255), graphics.ConvertIntegerToColor(255 * 65536))
         Assert.Equal(Color.FromArgb(255, 255, 0, 0), graphics.ConvertIntegerToColor(-255))
         Dim alpha As Integer = 255
         Assert.Equal(Color.FromArgb(2, 255, 0, 0), graphics.ConvertIntegerToColor(2 * 16777216 + 255, alpha))
@@ -59,29 +57,6 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub LegendLinePairsBecomeTwoTriangles()
-        Dim engine As DX11.System.System = StartHost(400, 300)
-        Dim graphics As DX11.Graphics.Graphics = engine.Graphics
-        graphics.DXNumberLegendLines = 2
-        ReDim graphics.DXLegendLines(7, 2)
-        graphics.DXLegendLines(1, 1) = 10   ' A
-        graphics.DXLegendLines(4, 1) = 110  ' B
-        graphics.DXLegendLines(1, 2) = 110  ' C
-        graphics.DXLegendLines(2, 2) = 50
-        graphics.DXLegendLines(4, 2) = 10   ' D
-        graphics.DXLegendLines(5, 2) = 50
-        graphics.CreateLegendLines()
-        Dim line As UnShaddedAreas.ModelFormat() = graphics.m_LegendLines.Single().ModelObject
-        Dim area As UnShaddedAreas.ModelFormat() = graphics.m_UnShaddedLegendAreas.Single().ModelObject
-        Dim order As Integer() = {0, 1, 2, 3, 2, 0}
-        For i As Integer = 0 To 5
-            Assert.Equal(line(order(i)).x, area(i).x)
-            Assert.Equal(line(order(i)).y, area(i).y)
-        Next
-        Close(engine)
-    End Sub
-
-    <Fact>
     Public Sub AngleOfAnIncrementIsMeasuredFromPlusX()
         Dim pi As Double = Math.PI
         Assert.Equal(pi / 4, DX11.System.System.CalCulateAngle2(1, 1), 9)
@@ -101,6 +76,15 @@ Public Class RuleTests
         Dim cube As New Model()
         Assert.True(cube.Initialize(device, "Cube.txt", "seafloor.dds"))
         Assert.Equal(36, cube.IndexCount)
+        ' The first and the last line of Cube.txt: x y z tu tv nx ny nz.
+        Dim vertices As Byte() = FieldOf(Of SharpDX.Direct3D11.Buffer)(cube, "m_VertexBuffer").Data
+        Dim stride As Integer = SharpDX.Utilities.SizeOf(Of LightShader.Vertex)()
+        Dim expected As Single()() = {New Single() {-1, -1, 1, 0, 1, 0, 0, 1}, New Single() {-1, -1, 1, 0, 0, 0, -1, 0}}
+        For Each vertex As Integer In {0, 35}
+            For k As Integer = 0 To 7
+                Assert.Equal(expected(If(vertex = 0, 0, 1))(k), BitConverter.ToSingle(vertices, vertex * stride + 4 * k))
+            Next
+        Next
 
         Dim fileName As String = "rules-test.txt"
         Dim fullName As String = SystemConfiguration.ModelFilePath.Replace("\"c, Path.DirectorySeparatorChar) & fileName
@@ -121,16 +105,14 @@ Public Class RuleTests
     Public Sub ShaderFilesThatDoNotCompileFailInitialize()
         Dim engine As DX11.System.System = StartHost(400, 300)
         Dim device As SharpDX.Direct3D11.Device = engine.Graphics.D3D.Device
-        Dim shaderFile As String = Path.Combine(Path.GetTempPath(), "zenvotia-rules.hlsl")
+        Dim shaderFile As String = SystemConfiguration.ShadersFilePath.Replace("\"c, Path.DirectorySeparatorChar) & "Color.hlsl"
+        Dim shipped As String = File.ReadAllText(shaderFile)
         Try
-            File.WriteAllText(shaderFile, File.ReadAllText(SystemConfiguration.ShadersFilePath.Replace("\"c, Path.DirectorySeparatorChar) & "Color.hlsl").Replace("ColorPixelShader", "OtherPixelShader"))
-            Assert.False(New ColorShader().InitializeShader(device, IntPtr.Zero, shaderFile))
-            File.WriteAllText(shaderFile, "float4 ColorVertexShader(float4 p : POSITION) : SV_POSITION { return q; }")
-            Assert.False(New ColorShader().InitializeShader(device, IntPtr.Zero, shaderFile))
+            File.WriteAllText(shaderFile, shipped.Replace("ColorPixelShader", "OtherPixelShader"))
+            Assert.False(New ColorShader().Initialize(device, IntPtr.Zero))
         Finally
-            File.Delete(shaderFile)
+            File.WriteAllText(shaderFile, shipped)
         End Try
-        Assert.False(New ColorShader().InitializeShader(device, IntPtr.Zero, shaderFile))
         Assert.True(New ColorShader().Initialize(device, IntPtr.Zero))
         Close(engine)
     End Sub

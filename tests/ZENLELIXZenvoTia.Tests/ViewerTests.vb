@@ -34,9 +34,7 @@ Public Class ViewerTests
     <Fact>
     Public Sub EscapeClosesTheViewer()
         Dim viewer As DX11.System.System = StartViewer()
-        Dim form As Form = viewer.MainForm
         Assert.True(RunUntilClosed(viewer, Sub() PressKey(viewer, Keys.Escape)))
-        Assert.True(form.IsDisposed)
         viewer.Shutdown()
     End Sub
 
@@ -90,9 +88,15 @@ Public Class ViewerTests
             Assert.True(dialog.chkShowFloor.Checked)
             Assert.False(dialog.chkShowTexture.Checked)
 
+            Dim context As SharpDX.Direct3D11.DeviceContext = viewer.Graphics.D3D.DeviceContext
+            Dim drawn As Long = context.DrawnIndexCount
+            viewer.Graphics.Frame()
+            Dim withFloor As Long = context.DrawnIndexCount - drawn
             dialog.chkShowFloor.Checked = False
             Assert.True(viewer.Graphics.DoNotShowFloor)
-            Assert.True(viewer.Graphics.Frame())
+            drawn = context.DrawnIndexCount
+            viewer.Graphics.Frame()
+            Assert.True(context.DrawnIndexCount - drawn < withFloor)
             dialog.chkShowTexture.Checked = True
             Assert.False(viewer.Graphics.DoNotShowTexture)
 

@@ -11,7 +11,6 @@ Namespace DX11.Graphics
     ''' SetZoomAllFocusAndPosition keeps the current view as the home view of PerformZoomAll.
     ''' </summary>
     Public Class Camera
-        Implements ICloneable
 
 #Region " Fields "
 
@@ -184,10 +183,6 @@ Namespace DX11.Graphics
                 Return Vector3.UnitY
             End If
             Return Vector3.UnitZ
-        End Function
-
-        Public Function Clone() As Object Implements ICloneable.Clone
-            Return MyBase.MemberwiseClone
         End Function
 
 #End Region 'Methods

@@ -40,18 +40,14 @@ Namespace DX11.Graphics
 
 #Region " Methods "
 
-        Public Function Initialize(ByVal device As Device, ByVal windowHandle As IntPtr) As Boolean
-            Return InitializeShader(device, windowHandle, SystemConfiguration.ShadersFilePath & "Color.hlsl")
-        End Function
-
         ''' <summary>
-        ''' Returns False, without a message, when the file does not compile.
+        ''' Returns False, without a message, when Shaders\Color.hlsl does not compile.
         ''' </summary>
-        Friend Function InitializeShader(ByVal device As Device, ByVal windowHandle As IntPtr, ByVal shaderFileName As String) As Boolean
+        Public Function Initialize(ByVal device As Device, ByVal windowHandle As IntPtr) As Boolean
             Try
                 Dim inputElements As InputElement() = {VertexElement("POSITION", Format.R32G32B32_Float),
                                                        VertexElement("COLOR", Format.R32G32B32A32_Float)}
-                CompileShaders(device, shaderFileName, "Color", inputElements, m_VertexShader, m_PixelShader, m_Layout)
+                CompileShaders(device, SystemConfiguration.ShadersFilePath & "Color.hlsl", "Color", inputElements, m_VertexShader, m_PixelShader, m_Layout)
                 m_MatrixBuffer = CreateConstantBuffer(device, Utilities.SizeOf(Of MatrixBuffer)())
                 Return True
             Catch ex As Exception

@@ -10,7 +10,6 @@ Namespace DX11.Graphics
     ''' alpha in X, Y, Z and W. Cutoff and exponent shape the cone of a spot light.
     ''' </summary>
     Public Class Light
-        Implements ICloneable
 
 #Region " Fields "
 
@@ -77,10 +76,6 @@ Namespace DX11.Graphics
         Public Sub setExponent(ByVal exponent As Single)
             m_Exponent = exponent
         End Sub
-
-        Public Function Clone() As Object Implements ICloneable.Clone
-            Return MyBase.MemberwiseClone
-        End Function
 
 #End Region 'Methods
 

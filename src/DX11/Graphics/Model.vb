@@ -17,7 +17,6 @@ Namespace DX11.Graphics
     ''' buffers and the texture.
     ''' </summary>
     Public Class Model
-        Implements ICloneable
         Implements IDisposable
 
 #Region " Fields "
@@ -161,13 +160,6 @@ Namespace DX11.Graphics
 #End Region 'Private
 
 #Region " Interfaces "
-
-        ''' <summary>
-        ''' MemberwiseClone copies references, so the clone shares the buffers and the texture.
-        ''' </summary>
-        Public Function Clone() As Object Implements ICloneable.Clone
-            Return MyBase.MemberwiseClone
-        End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
             Shutdown()

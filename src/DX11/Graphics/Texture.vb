@@ -10,10 +10,9 @@ Imports SharpDX.DXGI
 Namespace DX11.Graphics
     ''' <summary>
     ''' The shader resource view of one texture, made from a file or from a bitmap. Model and Points
-    ''' hand TextureResource to the shaders; Shutdown or Dispose releases it.
+    ''' hand TextureResource to the shaders; Shutdown releases it.
     ''' </summary>
     Public Class Texture
-        Implements IDisposable
 
 #Region " Fields "
 
@@ -84,10 +83,6 @@ Namespace DX11.Graphics
 
         Public Sub Shutdown()
             Release(m_TextureResource)
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Shutdown()
         End Sub
 
 #End Region 'Methods
