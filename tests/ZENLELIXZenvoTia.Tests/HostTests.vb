@@ -100,9 +100,12 @@ Public Class HostTests
             graphics.InitializeLines(Segments(i + 1), Nothing)
         Next
         graphics.InitializeUnShaddedFrameAreas(Area(), Nothing)
-        graphics.InitializeStoryArrays(2)
+        graphics.InitializeUnShaddedAreas(Area(), Nothing)
+        ' Story i starts its frame areas and areas at i - 1, though only story 1 has one of each.
+        graphics.InitializeStoryArrays(3)
         graphics.AddOneStoryIndices(1, 0, 0, 0, 0)
-        graphics.AddOneStoryIndices(2, 0, 3, 1, 0)
+        graphics.AddOneStoryIndices(2, 0, 2, 1, 1)
+        graphics.AddOneStoryIndices(3, 0, 3, 2, 2)
         graphics.RenderForStorys = True
         graphics.DoNotShowTexture = True
         graphics.DoNotShowFloor = True
@@ -110,7 +113,7 @@ Public Class HostTests
         Dim context As SharpDX.Direct3D11.DeviceContext = graphics.D3D.DeviceContext
         Dim drawn As Long = context.DrawnIndexCount
         graphics.Frame()
-        Assert.Equal(drawn + 2 + 4 + 6 + 8 + 10 + 3, context.DrawnIndexCount)
+        Assert.Equal(drawn + 2 + 4 + 6 + 8 + 10 + 3 + 3, context.DrawnIndexCount)
         Close(engine)
     End Sub
 
@@ -208,6 +211,16 @@ Public Class HostTests
         Assert.Equal(0, graphics.DXNumberTexts)
         Assert.Equal(0, graphics.DXNumberGDITexts)
         Assert.Equal(0, graphics.DXNumberLegendTexts)
+
+        ' A label queued after the clear, growing the queue as the add functions grow theirs.
+        graphics.DXNumberTexts = 1
+        ReDim Preserve graphics.DXTextString(1)
+        ReDim Preserve graphics.DXTextData(11, 1)
+        graphics.DXTextString(1) = "again"
+        graphics.DXTextData(2, 1) = 1
+        graphics.DXTextData(6, 1) = 1
+        graphics.Frame()
+        Assert.Equal({"again"}, graphics.FontBatch.Batch.DrawnStrings)
         Close(engine)
     End Sub
 

@@ -88,12 +88,21 @@ Public Class RuleTests
 
         Dim fileName As String = "rules-test.txt"
         Dim fullName As String = SystemConfiguration.ModelFilePath.Replace("\"c, Path.DirectorySeparatorChar) & fileName
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
         Try
             File.WriteAllText(fullName, "Vertex Count: three" & vbLf & vbLf & "Data:" & vbLf & vbLf & "0 0 0 0 0 0 0 1")
             Assert.False(New Model().Initialize(device, fileName, "seafloor.dds"))
             File.WriteAllText(fullName, "Vertex Count: 2" & vbLf & vbLf & "Data:" & vbLf & vbLf & "0 0 0 0 0 0 0 1")
             Assert.False(New Model().Initialize(device, fileName, "seafloor.dds"))
+
+            ' Areas read decimal points under a culture that writes decimal commas, times 100.
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            File.WriteAllText(fullName, "Vertex Count: 3" & vbLf & vbLf & "Data:" & vbLf & vbLf & "0.25 0 0" & vbLf & "0 1 0" & vbLf & "0 0 1")
+            Dim area As New UnShaddedAreas()
+            Assert.True(area.Initialize(device, fileName, "seafloor.dds"))
+            Assert.Equal(25.0F, area.ModelObject(0).x)
         Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
             File.Delete(fullName)
         End Try
         Assert.False(New Model().Initialize(device, "missing.txt", "seafloor.dds"))

@@ -279,9 +279,10 @@ Public Class DX11
     ''' <summary>
     ''' Tries one back buffer format with one sample Count and Quality. It lists display modes on
     ''' the first adapter's first output, derives the refresh rate into the ByRef rational, records
-    ''' the card's memory and description, then creates a hardware device with a swap chain. It
-    ''' returns False only when mode listing reports failure or device creation throws. An exception
-    ''' while making the depth buffer is not caught here and reaches the caller's Catch instead.
+    ''' the card's memory and description, then creates a hardware device with a swap chain, which
+    ''' it releases again. It returns False only when mode listing reports failure or device
+    ''' creation throws. An exception while making the depth buffer is not caught here and reaches
+    ''' the caller's Catch instead.
     ''' </summary>
     Private Function InitializeForDXGIFormat(ByVal fformat As SharpDX.DXGI.Format, _
                                              ByRef rational As SharpDX.DXGI.Rational, _
@@ -331,9 +332,9 @@ Public Class DX11
 
         Try
             ' Two right shifts by 10 divide by 1024 twice, turning bytes into megabytes:
-            ' 1073741824 >> 10 >> 10 = 1024. If the conversion to Integer throws, the Catch leaves
-            ' VideoCardMemory at whatever it held before.
-            m_VideoCardMemory = CInt(adapterDscrpn.DedicatedVideoMemory) >> 10 >> 10
+            ' 1073741824 >> 10 >> 10 = 1024. The shifts come before the conversion to Integer, so
+            ' 2 GB or more still fits.
+            m_VideoCardMemory = CInt(adapterDscrpn.DedicatedVideoMemory >> 10 >> 10)
         Catch ex As Exception
 
         End Try
@@ -409,6 +410,12 @@ Public Class DX11
         Me.DepthStencilBuffer = _
         New SharpDX.Direct3D11.Texture2D(ldevice, depthBufferDesc)
 
+        ' The try only proves the settings; the caller makes the device again with them, so what
+        ' the try made is released.
+        Me.DepthStencilBuffer.Dispose()
+        Me.RenderTargetView.Dispose()
+        lSwapChain.Dispose()
+        ldevice.Dispose()
         Return True
     End Function
     ''' <summary>
@@ -464,7 +471,7 @@ Public Class DX11
             adapterDscrpn = ladapter.Description
 
             Try
-                m_VideoCardMemory = CInt(adapterDscrpn.DedicatedVideoMemory) >> 10 >> 10
+                m_VideoCardMemory = CInt(adapterDscrpn.DedicatedVideoMemory >> 10 >> 10)
             Catch ex As Exception
 
             End Try
@@ -475,7 +482,7 @@ Public Class DX11
             ladapter.Dispose()
             lfactory.Dispose()
 
-            Dim doMultiSampling As Integer = 1
+            Dim doMultiSampling As Boolean = True
             Dim FormatBufferDescription As SharpDX.DXGI.Format
             Dim multiSamplingCount As Integer
             Dim multiSamplingQuality As Integer
@@ -795,8 +802,8 @@ Public Class DX11
 
 
             Catch ex As Exception
-                ' Returns without adding anything to inString, so a caller sees False with its
-                ' array unchanged.
+                ' The message goes to inString, so a caller sees why it got False.
+                AddOutput(ex.Message, inString)
                 Return False
             End Try
 
@@ -1089,6 +1096,7 @@ Public Class DX11
 
 
             Catch ex As Exception
+                AddOutput(ex.Message, inString)
                 Return False
             End Try
 
@@ -1302,7 +1310,7 @@ Public Class DX11
             adapterDscrpn = ladapter.Description
 
             Try
-                m_VideoCardMemory = CInt(adapterDscrpn.DedicatedVideoMemory) >> 10 >> 10
+                m_VideoCardMemory = CInt(adapterDscrpn.DedicatedVideoMemory >> 10 >> 10)
             Catch ex As Exception
 
             End Try
@@ -1313,7 +1321,7 @@ Public Class DX11
             ladapter.Dispose()
             lfactory.Dispose()
 
-            Dim doMultiSampling As Integer = 1
+            Dim doMultiSampling As Boolean = True
             Dim FormatBufferDescription As SharpDX.DXGI.Format
             Dim multiSamplingCount As Integer
             Dim multiSamplingQuality As Integer
@@ -1669,6 +1677,7 @@ Public Class DX11
 
         rasterDesc.SlopeScaledDepthBias = 0.0F
 
+        If Not Me.RasterState Is Nothing Then Me.RasterState.Dispose()
         Me.RasterState = New SharpDX.Direct3D11.RasterizerState(Me.Device, rasterDesc)
         Me.DeviceContext.Rasterizer.State = Me.RasterState
     End Sub
@@ -1692,6 +1701,7 @@ Public Class DX11
 
         rasterDesc.SlopeScaledDepthBias = 0.0F
 
+        If Not Me.RasterState Is Nothing Then Me.RasterState.Dispose()
         Me.RasterState = New SharpDX.Direct3D11.RasterizerState(Me.Device, rasterDesc)
         Me.DeviceContext.Rasterizer.State = Me.RasterState
     End Sub
@@ -1711,14 +1721,16 @@ Public Class DX11
         Return Me.MemberwiseClone()
     End Function
     ''' <summary>
-    ''' Releases every Direct3D object still held. Fields are not set to Nothing, so a second call
-    ''' would reach the same objects again.
+    ''' Releases every Direct3D object still held, leaving full screen before the swap chain goes.
+    ''' Fields are not set to Nothing, so a second call would reach the same objects again.
     ''' </summary>
     Public Sub Dispose() Implements Global.System.IDisposable.Dispose
+        If Not m_SwapChain Is Nothing Then m_SwapChain.SetFullscreenState(False, Nothing)
         If Not m_SwapChain Is Nothing Then m_SwapChain.Dispose()
         If Not m_Device Is Nothing Then m_Device.Dispose()
         If Not m_DeviceContext Is Nothing Then m_DeviceContext.Dispose()
         If Not m_RenderTargetView Is Nothing Then m_RenderTargetView.Dispose()
+        If Not m_DepthStencilView Is Nothing Then m_DepthStencilView.Dispose()
         If Not m_DepthStencilBuffer Is Nothing Then m_DepthStencilBuffer.Dispose()
         If Not m_DepthStencilState Is Nothing Then m_DepthStencilState.Dispose()
         If Not m_RasterState Is Nothing Then m_RasterState.Dispose()

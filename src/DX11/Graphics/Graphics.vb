@@ -915,8 +915,9 @@ Namespace DX11.Graphics
                 Next
                 m_UnShaddedLegendAreas.Clear()
 
-                ' The color shader is only created here; its Initialize call is made by
-                ' InitializeColorShader.
+                ' The color shader is only created here, after the old one is shut down; its
+                ' Initialize call is made by InitializeColorShader.
+                If Me.m_ColorShader IsNot Nothing Then Me.m_ColorShader.Shuddown()
                 Me.m_ColorShader = New ColorShader()
 
                 ' Create the light shader object.
@@ -1123,6 +1124,7 @@ Namespace DX11.Graphics
                 Next
                 m_UnShaddedLegendAreas.Clear()
 
+                If Me.m_ColorShader IsNot Nothing Then Me.m_ColorShader.Shuddown()
                 Me.m_ColorShader = New ColorShader()
 
                 ' Create the light shader object.
@@ -2218,6 +2220,9 @@ Namespace DX11.Graphics
                 Else
                     EndIndex = Me.StoryUnShaddedFrameArea(I1 + 1) - 1
                 End If
+                If EndIndex >= Me.m_UnShaddedFrameAreas.Count Then
+                    EndIndex = Me.m_UnShaddedFrameAreas.Count - 1
+                End If
 
                 For I As Int32 = StartIndex To EndIndex
 
@@ -2290,6 +2295,9 @@ Namespace DX11.Graphics
                     EndIndex = Me.m_UnShaddedAreas.Count - 1
                 Else
                     EndIndex = Me.StoryUnShaddedArea(I1 + 1) - 1
+                End If
+                If EndIndex >= Me.m_UnShaddedAreas.Count Then
+                    EndIndex = Me.m_UnShaddedAreas.Count - 1
                 End If
 
                 For I As Int32 = StartIndex To EndIndex
@@ -3260,6 +3268,7 @@ Namespace DX11.Graphics
             For i = 1 To UBound(x1)
                 Grap.DrawLine(drColorPen, x1(i), y1(i), x2(i), y2(i))
             Next
+            drColorPen.Dispose()
             Grap.Flush(Global.System.Drawing.Drawing2D.FlushIntention.Sync)
 
         End Function
@@ -3275,6 +3284,7 @@ Namespace DX11.Graphics
                 drColorPen.DashStyle = Global.System.Drawing.Drawing2D.DashStyle.Dash
             End If
             Grap.DrawLine(drColorPen, x1, y1, x2, y2)
+            drColorPen.Dispose()
 
             Return True
         End Function
@@ -3300,7 +3310,7 @@ Namespace DX11.Graphics
         Public Function ClearDXTextData() As Boolean
             DXNumberTexts = 0
             ReDim DXTextString(0)
-            ReDim DXTextData(9, 0)
+            ReDim DXTextData(11, 0)
             ClearDXGDITextData()
         End Function
 
@@ -3373,6 +3383,9 @@ Namespace DX11.Graphics
                 ' The transform ends at identity after every label, whatever it held before.
                 Grap.Transform = OriginalTransform
                 Grap.ResetTransform()
+                drFont.Dispose()
+                drbrush.Dispose()
+                drStringFormat.Dispose()
             Next
             FlushGraphics()
 
@@ -3429,6 +3442,9 @@ Namespace DX11.Graphics
 
                 Grap.Transform = OriginalTransform
                 Grap.ResetTransform()
+                drFont.Dispose()
+                drbrush.Dispose()
+                drStringFormat.Dispose()
             Next
             FlushGraphics()
 
@@ -3977,6 +3993,7 @@ Namespace DX11.Graphics
                 drColorPen.Width = width(i)
                 Grap.DrawLine(drColorPen, x1(i), y1(i), x2(i), y2(i))
             Next
+            drColorPen.Dispose()
             Grap.Flush(Global.System.Drawing.Drawing2D.FlushIntention.Sync)
 
         End Function
@@ -4141,7 +4158,8 @@ Namespace DX11.Graphics
 
         ''' <summary>
         ''' Calls Dispose on every shader, the floor model and the render texture without checking
-        ''' for Nothing. It expects full initialization, including the depth shader.
+        ''' for Nothing. It expects full initialization, including the depth shader. The shadow
+        ''' shader, which only InitializeShadowShader makes, is shut down when it exists.
         ''' </summary>
         Public Sub Dispose() Implements IDisposable.Dispose
 
@@ -4159,6 +4177,9 @@ Namespace DX11.Graphics
             m_RenderTexture.Dispose()
 
             m_DepthShader.Dispose()
+            If m_ShadowShader IsNot Nothing Then
+                m_ShadowShader.Shuddown()
+            End If
             For Each model As Model In m_Models
                 model.Dispose()
             Next
@@ -4208,6 +4229,11 @@ Namespace DX11.Graphics
                 model.Dispose()
             Next
             m_UnShaddedAreas.Clear()
+
+            For Each model As UnShaddedAreas In m_UnShaddedFrameAreas
+                model.Dispose()
+            Next
+            m_UnShaddedFrameAreas.Clear()
 
             For Each model As UnShaddedAreas In m_UnShaddedLegendAreas
                 model.Dispose()

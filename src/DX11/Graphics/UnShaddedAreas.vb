@@ -171,11 +171,11 @@ Namespace DX11.Graphics
                     Dim values As String() = fileLines(i).Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
                     ModelObject(i - 4) = New ModelFormat()
                     With ModelObject(i - 4)
-                        ' Parsing uses the current culture's decimal separator. A file value of
-                        ' 0.25 becomes 25.
-                        .x = Single.Parse(values(0)) * 100
-                        .y = Single.Parse(values(1)) * 100
-                        .z = Single.Parse(values(2)) * 100
+                        ' Values are read with a decimal point, whatever the culture. A file value
+                        ' of 0.25 becomes 25.
+                        .x = Single.Parse(values(0), Globalization.CultureInfo.InvariantCulture) * 100
+                        .y = Single.Parse(values(1), Globalization.CultureInfo.InvariantCulture) * 100
+                        .z = Single.Parse(values(2), Globalization.CultureInfo.InvariantCulture) * 100
                         .clr = New Color4(.clr.Red, .clr.Green, .clr.Blue, .clr.Alpha)
                     End With
                     i += 1
