@@ -74,11 +74,13 @@ Public Class ViewTests
         Assert.False(IsOrthographic(d3d.ProjectionMatrix))
         ' 1 unit across the near plane (0.1) at the camera's distance 11 is 110 units on 400 pixels.
         Assert.Equal(400 / 110, engine.FindModelPixelPerUnit(picture), 4)
+        ' The limits on the near plane, which is ZoomFactor wide.
+        engine.SetZoomFactor(2)
         engine.GetPresentLimits(picture, xmax, xmin, ymax, ymin)
-        Assert.Equal(-0.5, xmin, 4)
-        Assert.Equal(400, xmax, 4)
-        Assert.Equal(-0.5, ymin, 4)
-        Assert.Equal(0.5, ymax, 4)
+        Assert.Equal(-1, xmin, 4)
+        Assert.Equal(1, xmax, 4)
+        Assert.Equal(-1, ymin, 4)
+        Assert.Equal(1, ymax, 4)
         engine.InitializeProjectionMatrix(picture, -10, -5, 30, 5, 45)
         Assert.False(IsOrthographic(d3d.ProjectionMatrix))
         Assert.Equal(engine.ZoomFactor, engine.m_ZoomFactorOriginal)
@@ -95,16 +97,34 @@ Public Class ViewTests
         Assert.Equal(10, engine.FindModelPixelPerUnit(picture), 3)
         engine.GetPresentLimits(picture, xmax, xmin, ymax, ymin)
         Assert.Equal(-20, xmin, 3)
+        Assert.Equal(20, xmax, 3)
         Assert.Equal(15, ymax, 3)
+        ' A 200 by 150 box at 0.1 units a pixel shows 20 by 15 units.
         engine.PerformZoomWindow3D(picture, 100, 75, 300, 225)
         Assert.Equal(0.05F, engine.ZoomFactor, 4)
         Assert.True(IsOrthographic(d3d.ProjectionMatrix))
+        Assert.Equal(2 / 20.0F, d3d.ProjectionMatrix.M11, 4)
+        Assert.Equal(2 / 15.0F, d3d.ProjectionMatrix.M22, 4)
 
         ' The plain rectangle zoom is always orthographic.
         engine.SetPerspective(True)
         engine.PerformZoomWindow(picture, 0, 0, 200, 150)
         Assert.True(IsOrthographic(d3d.ProjectionMatrix))
         Assert.Equal(0.025F, engine.ZoomFactor, 4)
+
+        ' A fixed orthographic view zooms the same way while Perspective is on.
+        engine.SetOrthoView(3)
+        engine.PerformZoomWindow3D(picture, 100, 75, 300, 225)
+        Assert.Equal(2 / 5.0F, d3d.ProjectionMatrix.M11, 4)
+        Assert.Equal(2 / 3.75F, d3d.ProjectionMatrix.M22, 4)
+        engine.SetOrthoView(0)
+        ' Extents whose height limits the fit keep the widened span in the zoom.
+        engine.SetPerspective(False)
+        engine.InitializeProjectionMatrix(picture, -10, -10, 10, 10, 0)
+        Dim built As Matrix = d3d.ProjectionMatrix
+        engine.RecalculateMatrices()
+        Assert.Equal(built.M11, d3d.ProjectionMatrix.M11, 4)
+        Assert.Equal(built.M22, d3d.ProjectionMatrix.M22, 4)
         Close(engine)
     End Sub
 

@@ -34,7 +34,20 @@ Public Class ViewerTests
     <Fact>
     Public Sub EscapeClosesTheViewer()
         Dim viewer As DX11.System.System = StartViewer()
-        Assert.True(RunUntilClosed(viewer, Sub() PressKey(viewer, Keys.Escape)))
+        Assert.True(RunUntilClosed(viewer, Sub()
+            ' A copy of the key states keeps them as they were.
+            Dim before As DX11.Inputs.Input = CType(viewer.Input.Clone(), DX11.Inputs.Input)
+            PressKey(viewer, Keys.Escape)
+            Assert.False(before.IsKeyDown(Keys.Escape))
+        End Sub))
+        viewer.Shutdown()
+
+        ' Run alone initializes and shows the window itself.
+        viewer = New DX11.System.System
+        Assert.True(RunUntilClosed(viewer, Sub()
+            Assert.True(viewer.MainForm.Visible)
+            PressKey(viewer, Keys.Escape)
+        End Sub))
         viewer.Shutdown()
     End Sub
 

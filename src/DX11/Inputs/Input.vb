@@ -45,8 +45,13 @@ Namespace DX11.Inputs
 
 #Region " Interfaces "
 
+        ''' <summary>
+        ''' A snapshot of the key states, with its own table.
+        ''' </summary>
         Public Function Clone() As Object Implements ICloneable.Clone
-            Return MyBase.MemberwiseClone
+            Dim copy As Input = CType(MyBase.MemberwiseClone, Input)
+            copy.InputKeys = New Dictionary(Of Keys, Boolean)(InputKeys)
+            Return copy
         End Function
 
 #End Region 'Interfaces

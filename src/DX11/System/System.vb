@@ -736,7 +736,7 @@ Public Class System
         ' centre is taken off the stored offset.
         xW = CSng((Graphics.D3D.DX * rTarget2.Width - (Xa - tW)) / rTarget2.Width)
         yW = CSng((Graphics.D3D.DY * rTarget2.Height - (Ya - tH)) / rTarget2.Height)
-        If Not m_Perspective Then
+        If m_OrthoView <> 0 OrElse Not m_Perspective Then
             L = CSng(-(newW) / 2 * zoomX - xW * rTarget2.Width * zoomX)
             R = CSng((newW) / 2 * zoomX - xW * rTarget2.Width * zoomX)
             T = CSng((newH) / 2 * zoomX + yW * rTarget2.Height * zoomX)
@@ -746,10 +746,10 @@ Public Class System
             R = CSng((newW) / 2 * zoomX - xW * rTarget2.Width * zoomX) / (rTarget2.Width)
             T = CSng((newH) / 2 * zoomX + yW * rTarget2.Height * zoomX) / (rTarget2.Height)
             B = CSng(-(newH) / 2 * zoomX + yW * rTarget2.Height * zoomX) / (rTarget2.Height)
+            ' After the aspect adjustment, newH/newW equals the control's Height/Width.
+            T = CSng(T * newH / newW)
+            B = CSng(B * newH / newW)
         End If
-        ' After the aspect adjustment, newH/newW equals the control's Height/Width.
-        T = CSng(T * newH / newW)
-        B = CSng(B * newH / newW)
 
         If m_OrthoView = 0 AndAlso m_Perspective Then
             Matrix2 = SharpDX.Matrix.PerspectiveOffCenterRH(L, R, B, T, Configuration.ScreenNear, Configuration.ScreenDepth)
@@ -1045,7 +1045,7 @@ Public Class System
             T = CSng(T2)
             B = CSng(B2)
             Dim OrthoMatrix2 As SharpDX.Matrix = OrthoOffCenterRH(L, R, B, T, Configuration.ScreenNear, Configuration.ScreenDepth)
-            m_ZoomFactor = CSng(CDbl(xmax - xmin) / rTarget2.Width)
+            m_ZoomFactor = CSng(CDbl(R - L) / rTarget2.Width)
             Graphics.D3D.DX = 0
             Graphics.D3D.DY = 0
             Graphics.D3D.SetProjectMatrix(OrthoMatrix2)
@@ -1117,18 +1117,17 @@ Public Class System
             R = (halfW / 2 * zoomX - xW * rTarget2.Width * zoomX) / (rTarget2.Width)
             T = (halfH / 2 * zoomX + yW * rTarget2.Height * zoomX) / (rTarget2.Height)
             B = (-halfH / 2 * zoomX + yW * rTarget2.Height * zoomX) / (rTarget2.Height)
-            Xmin = L * zoomX
-            Xmax = halfW * zoomX
-            Ymin = B * zoomX
-            Ymax = T * zoomX
+            Xmin = L
+            Xmax = R
+            Ymin = B
+            Ymax = T
         Else
             L = -halfW / 2 * zoomX - xW * rTarget2.Width * zoomX
-            R = halfW / 2
-            R = rTarget2.Width
+            R = halfW / 2 * zoomX - xW * rTarget2.Width * zoomX
             T = halfH / 2 * zoomX + yW * rTarget2.Height * zoomX
             B = -halfH / 2 * zoomX + yW * rTarget2.Height * zoomX
             Xmin = L
-            Xmax = halfW
+            Xmax = R
             Ymin = B
             Ymax = T
         End If
@@ -1271,8 +1270,7 @@ Public Class System
         Xp = positionPnt.X
         Yp = positionPnt.Y
         positionPnt.X = CSng(positionPnt.X - ((FocusPnt.X - positionPnt.X) / DistOfPandF * DdY) + (FocusPnt.Y - positionPnt.Y) / DistOfPandF * DdX)
-        ' This line reads positionPnt.X after the line above has already moved it.
-        positionPnt.Y = CSng(positionPnt.Y - ((FocusPnt.Y - positionPnt.Y) / DistOfPandF * DdY) - (FocusPnt.X - positionPnt.X) / DistOfPandF * DdX)
+        positionPnt.Y = CSng(positionPnt.Y - ((FocusPnt.Y - positionPnt.Y) / DistOfPandF * DdY) - (FocusPnt.X - Xp) / DistOfPandF * DdX)
         ' The focus takes the same displacement as the camera.
         FocusPnt.X = CSng(FocusPnt.X + (positionPnt.X - Xp))
         FocusPnt.Y = CSng(FocusPnt.Y + (positionPnt.Y - Yp))
@@ -1356,7 +1354,8 @@ Public Class System
         Me.Initialize(inString)
 
         ' Handlers are added after Initialize because InitializeWindows creates MainForm there.
-        ' The loop renders a frame and then pumps messages until FormClosed sets isFormClosed.
+        ' The form is then shown, and the loop renders a frame and then pumps messages until
+        ' FormClosed sets isFormClosed.
         ' Escape makes Frame return False, Exit closes the form, and that ends the loop.
         AddHandler MainForm.KeyDown, AddressOf HandleKeyDown
         AddHandler MainForm.KeyUp, AddressOf HandleKeyUp
@@ -1371,6 +1370,7 @@ Public Class System
         AddHandler MainForm.Resize, AddressOf Me.FormResize
         AddHandler MainForm.ResizeBegin, AddressOf Me.FormResizeBegin
         AddHandler MainForm.ResizeEnd, AddressOf Me.FormResizeEnd
+        MainForm.Show()
 
         While Not isFormClosed
             MainLoop()
