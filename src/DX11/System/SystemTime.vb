@@ -1,0 +1,4 @@
+Namespace DX11.System
+    Friend Class SystemTime
+    End Class
+End Namespace
