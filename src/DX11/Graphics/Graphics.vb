@@ -79,7 +79,7 @@ Namespace DX11.Graphics
 
 #End Region
 
-#Region " Region: Properties "
+#Region " Properties "
 
         Public Property BackGroundColor() As Global.System.Drawing.Color
             Get
@@ -449,7 +449,7 @@ Namespace DX11.Graphics
 
         End Class
 
-#Region " Region: Initialization "
+#Region " Initialization "
 
         ''' <summary>
         ''' Creates the empty collections; nothing touches Direct3D until one of the Initialize
@@ -1250,7 +1250,7 @@ Namespace DX11.Graphics
 
 #End Region
 
-#Region " Region: Shutdown "
+#Region " Shutdown "
 
         ''' <summary>
         ''' After Shutdown every collection is Nothing, so this instance cannot be cleared or
@@ -1593,7 +1593,7 @@ Namespace DX11.Graphics
 
 #End Region
 
-#Region " Region: Frame "
+#Region " Frame "
 
         ''' <summary>
         ''' Renders one frame: the optional reflection pass into the render texture, then the scene.
@@ -1629,7 +1629,7 @@ Namespace DX11.Graphics
 
 #End Region
 
-#Region " Region: Render "
+#Region " Render "
 
         ''' <summary>
         ''' Draws every model into the render texture through the reflection view, using a -0.5
@@ -1968,7 +1968,7 @@ Namespace DX11.Graphics
                 Dim x2 As Double = DXTextData(6, i)
                 Dim z2 As Double = DXTextData(8, i)
                 Dim y2 As Double = DXTextData(7, i)
-                Dim AngleTfact As Single = CType(DXTextData(9, i), Single)
+                Dim AngleTfact As Single = DXTextData(9, i)
                 Dim HAlign As Int32 = CType(DXTextData(10, i), Int32)
                 Dim VAlign As Int32 = CType(DXTextData(11, i), Int32)
                 Dim outX As Double
@@ -2003,7 +2003,7 @@ Namespace DX11.Graphics
                 Dim x2 As Double = DXTempTextData(6, i)
                 Dim z2 As Double = DXTempTextData(8, i)
                 Dim y2 As Double = DXTempTextData(7, i)
-                Dim AngleTfact As Single = CType(DXTempTextData(9, i), Single)
+                Dim AngleTfact As Single = DXTempTextData(9, i)
 
                 Dim sdxPointer As SharpDX.Vector2
                 Dim aX As Single
@@ -2017,7 +2017,7 @@ Namespace DX11.Graphics
                 aY = CType(-0.7 * sdxPointer.Y / 2 * Sin(AngleTfact), Single)
 
 
-                FontBatch.DrawString(inA1, CType((x1 + x2) / 2 + aX, Integer), CType((y1 + y2) / 2 + aY, Integer), sdxClr, CType(AngleTfact, Single), 0.7F)
+                FontBatch.DrawString(inA1, CType((x1 + x2) / 2 + aX, Integer), CType((y1 + y2) / 2 + aY, Integer), sdxClr, AngleTfact, 0.7F)
             Next
 
             ' Legend texts use the same screen-pixel layout and centering as temp texts.
@@ -2035,7 +2035,7 @@ Namespace DX11.Graphics
                 Dim x2 As Double = DXLegendTextData(6, i)
                 Dim z2 As Double = DXLegendTextData(8, i)
                 Dim y2 As Double = DXLegendTextData(7, i)
-                Dim AngleTfact As Single = CType(DXLegendTextData(9, i), Single)
+                Dim AngleTfact As Single = DXLegendTextData(9, i)
 
                 Dim sdxPointer As SharpDX.Vector2
 
@@ -2045,7 +2045,7 @@ Namespace DX11.Graphics
                 aX = CType(-0.7 * sdxPointer.X / 2 * Cos(AngleTfact), Single)
                 aY = CType(-0.7 * sdxPointer.Y / 2 * Sin(AngleTfact), Single)
 
-                FontBatch.DrawString(inA1, CType((x1 + x2) / 2 + aX, Integer), CType((y1 + y2) / 2 + aY, Integer), sdxClr, CType(AngleTfact, Single), 0.7F)
+                FontBatch.DrawString(inA1, CType((x1 + x2) / 2 + aX, Integer), CType((y1 + y2) / 2 + aY, Integer), sdxClr, AngleTfact, 0.7F)
 
             Next
             Return True
@@ -2090,7 +2090,7 @@ Namespace DX11.Graphics
         End Function
 #End Region
 
-#Region " Region: RenderStorys "
+#Region " RenderStorys "
 
         ''' <summary>
         ''' Draws the scene story by story. Story I1 draws a slice of m_Lines,
@@ -2393,7 +2393,7 @@ Namespace DX11.Graphics
 
 #End Region
 
-#Region " Region: Render "
+#Region " Render "
 
         ''' <summary>
         ''' Draws one frame into the back buffer and presents it. When RenderForStorys is set, story
@@ -2880,23 +2880,22 @@ Namespace DX11.Graphics
 
         ' Angle calculation from increments
         Friend Function CalCulateAngle(ByVal xDiff As Double, ByVal yDiff As Double) As Double
-            ' Returns the direction of (xDiff, yDiff) in radians; r2d holds PI. Off the axes the
+            ' Returns the direction of (xDiff, yDiff) in radians. Off the axes the
             ' result lies in (0, 2PI): for example (-1, -1) gives PI + PI/4 = 5PI/4. On the axes
             ' it is 0, PI/2, PI or -PI/2, so straight down gives -PI/2, not 3PI/2. (0, 0) gives 0,
             ' because the second test overrides the first.
-            Dim r2d As Double = PI
             Dim Ang As Double
             If xDiff = 0 Then
                 If yDiff >= 0 Then
-                    Ang = r2d / 2.0
-                Else : Ang = -r2d / 2.0
+                    Ang = PI / 2.0
+                Else : Ang = -PI / 2.0
                 End If
             End If
 
             If yDiff = 0 Then
                 If xDiff >= 0 Then
                     Ang = 0.0
-                Else : Ang = r2d
+                Else : Ang = PI
                 End If
             End If
 
@@ -2906,13 +2905,13 @@ Namespace DX11.Graphics
                     Ang = Math.Abs(Ang)
                 End If
                 If xDiff < 0 And yDiff > 0 Then
-                    Ang = r2d - Math.Abs(Ang)
+                    Ang = PI - Math.Abs(Ang)
                 End If
                 If xDiff < 0 And yDiff < 0 Then
-                    Ang = r2d + Math.Abs(Ang)
+                    Ang = PI + Math.Abs(Ang)
                 End If
                 If xDiff > 0 And yDiff < 0 Then
-                    Ang = 2 * r2d - Math.Abs(Ang)
+                    Ang = 2 * PI - Math.Abs(Ang)
                 End If
             End If
             CalCulateAngle = Ang
@@ -3207,13 +3206,11 @@ Namespace DX11.Graphics
                     InColor = InColor - newTFact * 256 * 256 * 256
                     Tfactor = newTFact
                 End If
-                Red = CInt(Int(InColor / 256 / 256))
-                Dim remainder As Double = InColor - Red * 256 * 256
+                Blue = CInt(Int(InColor / 256 / 256))
+                Dim remainder As Double = InColor - Blue * 256 * 256
                 Green = CInt(Int(remainder / 256))
-                Blue = CInt(remainder - Green * 256)
-                ' The low-order value goes to the R argument. So the variable named Blue ends up
-                ' as the red channel, and Red as the blue one.
-                ConvertIntegerToColor = Global.System.Drawing.Color.FromArgb(Tfactor, Blue, Green, Red)
+                Red = CInt(remainder - Green * 256)
+                ConvertIntegerToColor = Global.System.Drawing.Color.FromArgb(Tfactor, Red, Green, Blue)
             Catch exparam As Exception
                 Return ConvertIntegerToColor
             End Try
@@ -3341,19 +3338,19 @@ Namespace DX11.Graphics
 
             For i = 1 To Me.DXNumberGDITexts
 
-                Dim Tfactor As Integer = CType(Me.DXGDITextData(1, i), Int32)
-                drColor = ConvertIntegerToColor(Tfactor)
+                Dim clr As Integer = CType(Me.DXGDITextData(1, i), Int32)
+                drColor = ConvertIntegerToColor(clr)
                 Dim inA1 As String = Me.DXGDITextString(i)
                 Dim asize As Single = Me.DXGDITextData(2, i)
                 Dim Angle As Single = Me.DXGDITextData(9, i)
                 Dim x1 As Double = Me.DXGDITextData(3, i)
                 Dim y1 As Double = Me.DXGDITextData(4, i)
-                Dim x2 As Double = Me.DXGDITextData(5, i)
+                Dim z1 As Double = Me.DXGDITextData(5, i)
                 Dim xp As Double
                 Dim yp As Double
                 Dim zp As Double
 
-                TransformRealToScreen(x1, y1, x2, xp, yp, zp)
+                TransformRealToScreen(x1, y1, z1, xp, yp, zp)
 
                 Dim drFont As Global.System.Drawing.Font = New Global.System.Drawing.Font("Arial", asize)
                 Dim drpointf As Global.System.Drawing.PointF
@@ -3403,18 +3400,18 @@ Namespace DX11.Graphics
 
             For i = 1 To Me.DXNumberTexts
 
-                Dim Tfactor As Integer = CType(Me.DXTextData(1, i), Int32)
-                drColor = ConvertIntegerToColor(Tfactor)
+                Dim clr As Integer = CType(Me.DXTextData(1, i), Int32)
+                drColor = ConvertIntegerToColor(clr)
                 Dim inA1 As String = Me.DXTextString(i)
                 Dim asize As Single = Me.DXTextData(2, i)
                 Dim Angle As Single = Me.DXTextData(9, i)
                 Dim x1 As Double = Me.DXTextData(3, i)
                 Dim y1 As Double = Me.DXTextData(4, i)
-                Dim x2 As Double = Me.DXTextData(5, i)
+                Dim z1 As Double = Me.DXTextData(5, i)
                 Dim xp As Double
                 Dim yp As Double
                 Dim zp As Double
-                TransformRealToScreen(x1, y1, x2, xp, yp, zp)
+                TransformRealToScreen(x1, y1, z1, xp, yp, zp)
 
                 Dim drFont As Global.System.Drawing.Font = New Global.System.Drawing.Font("Arial", asize)
                 Dim drpointf As Global.System.Drawing.PointF
@@ -3943,14 +3940,14 @@ Namespace DX11.Graphics
             End If
 
             Dim X1(), Y1(), X2(), Y2() As Single
-            Dim J1() As Int32
+            Dim Clr() As Int32
             Dim Width() As Single
 
             ReDim X1(DXNumberSelectionLines)
             ReDim Y1(DXNumberSelectionLines)
             ReDim X2(DXNumberSelectionLines)
             ReDim Y2(DXNumberSelectionLines)
-            ReDim J1(DXNumberSelectionLines)
+            ReDim Clr(DXNumberSelectionLines)
             ReDim Width(DXNumberSelectionLines)
             For i = 1 To DXNumberSelectionLines
                 Dim sx1 As Double
@@ -3967,11 +3964,11 @@ Namespace DX11.Graphics
                 Y1(i) = CType(sy1, Single)
                 X2(i) = CType(sx2, Single)
                 Y2(i) = CType(sy2, Single)
-                J1(i) = 255
+                Clr(i) = 255
                 Width(i) = 1
             Next
 
-            DrawSelectionLines(DXNumberSelectionLines, X1, Y1, X2, Y2, J1, Width)
+            DrawSelectionLines(DXNumberSelectionLines, X1, Y1, X2, Y2, Clr, Width)
         End Function
         ''' <summary>
         ''' The arrays are 1-based and the loop runs to UBound(x1), so every array must hold at
@@ -4154,7 +4151,7 @@ Namespace DX11.Graphics
 
 #End Region
 
-#Region " Region: Shutdown "
+#Region " Shutdown "
 
         ''' <summary>
         ''' Calls Dispose on every shader, the floor model and the render texture without checking
