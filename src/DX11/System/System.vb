@@ -1,5 +1,4 @@
 Imports System.Configuration
-Imports SBSC = Microsoft.VisualBasic.ControlChars
 Imports System.Windows.Forms
 Imports System.Math
 Imports ZENLELIX.ZenvoTia.DX11.Inputs
@@ -420,7 +419,7 @@ Public Class System
     ''' resize or after changing Perspective, OrthoView or the zoom, because their setters do not.
     ''' </summary>
     Public Sub RecalculateMatrices()
-        Dim m_ZoomFactorX As Double
+        Dim zoomX As Double
         Dim DX As Double
         Dim DY As Double
         Dim R As Single
@@ -431,7 +430,7 @@ Public Class System
         Dim Hdd As Double
         Dim ProjectionMatrix As SharpDX.Matrix
 
-        m_ZoomFactorX = m_ZoomFactor
+        zoomX = m_ZoomFactor
 
         If UsingPictureBox Then
             Wdd = MainPicture.Width
@@ -452,18 +451,18 @@ Public Class System
             ' 3.2, a view 8 units wide. The Pan case, PerformZoomWheelIn3D, FindModelPixelPerUnit
             ' and GetPresentLimits decode the same way, so a change here must be made in all of
             ' them.
-            L = CSng(CDbl(-Wdd) / 2 * m_ZoomFactorX - DX * m_ZoomFactorX * Wdd)
-            R = CSng(CDbl(Wdd) / 2 * m_ZoomFactorX - DX * m_ZoomFactorX * Wdd)
-            T = CSng(CDbl(Hdd) / 2 * m_ZoomFactorX + DY * m_ZoomFactorX * Hdd)
-            B = CSng(CDbl(-Hdd) / 2 * m_ZoomFactorX + DY * m_ZoomFactorX * Hdd)
+            L = CSng(-Wdd / 2 * zoomX - DX * zoomX * Wdd)
+            R = CSng(Wdd / 2 * zoomX - DX * zoomX * Wdd)
+            T = CSng(Hdd / 2 * zoomX + DY * zoomX * Hdd)
+            B = CSng(-Hdd / 2 * zoomX + DY * zoomX * Hdd)
         Else
             ' In perspective the same terms are divided by the size, so R - L equals ZoomFactor at
             ' the near plane and T - B is scaled by Height/Width. Example: 800 by 600 at zoom 1
             ' with no offset gives L -0.5, R 0.5, T 0.375 and B -0.375.
-            L = CSng((CDbl(-Wdd) / 2 * m_ZoomFactorX - DX * m_ZoomFactorX * Wdd) / Wdd)
-            R = CSng((CDbl(Wdd) / 2 * m_ZoomFactorX - DX * m_ZoomFactorX * Wdd) / Wdd)
-            T = CSng((CDbl(Hdd) / 2 * m_ZoomFactorX + DY * m_ZoomFactorX * Hdd) / Hdd)
-            B = CSng((CDbl(-Hdd) / 2 * m_ZoomFactorX + DY * m_ZoomFactorX * Hdd) / Hdd)
+            L = CSng((-Wdd / 2 * zoomX - DX * zoomX * Wdd) / Wdd)
+            R = CSng((Wdd / 2 * zoomX - DX * zoomX * Wdd) / Wdd)
+            T = CSng((Hdd / 2 * zoomX + DY * zoomX * Hdd) / Hdd)
+            B = CSng((-Hdd / 2 * zoomX + DY * zoomX * Hdd) / Hdd)
             T = CSng(T * Hdd / Wdd)
             B = CSng(B * Hdd / Wdd)
 
@@ -515,8 +514,8 @@ Public Class System
                 m_MouseDownX = e.X
                 m_MouseDownY = e.Y
             Case "Pan"
-                Dim m_ZoomFactorX As Double
-                m_ZoomFactorX = m_ZoomFactor
+                Dim zoomX As Double
+                zoomX = m_ZoomFactor
 
                 If UsingPictureBox Then
                     Wdd = MainPicture.Width
@@ -533,15 +532,15 @@ Public Class System
                 DY = CSng((Graphics.D3D.DY * Hdd + (e.Y - m_MouseDownY)) / Hdd)
 
                 If m_OrthoView <> 0 OrElse Not m_Perspective Then
-                    L = CSng(CDbl(-Wdd) / 2 * m_ZoomFactorX - DX * m_ZoomFactorX * Wdd)
-                    R = CSng(CDbl(Wdd) / 2 * m_ZoomFactorX - DX * m_ZoomFactorX * Wdd)
-                    T = CSng(CDbl(Hdd) / 2 * m_ZoomFactorX + DY * m_ZoomFactorX * Hdd)
-                    B = CSng(CDbl(-Hdd) / 2 * m_ZoomFactorX + DY * m_ZoomFactorX * Hdd)
+                    L = CSng(-Wdd / 2 * zoomX - DX * zoomX * Wdd)
+                    R = CSng(Wdd / 2 * zoomX - DX * zoomX * Wdd)
+                    T = CSng(Hdd / 2 * zoomX + DY * zoomX * Hdd)
+                    B = CSng(-Hdd / 2 * zoomX + DY * zoomX * Hdd)
                 Else
-                    L = CSng((CDbl(-Wdd) / 2 * m_ZoomFactorX - DX * m_ZoomFactorX * Wdd) / Wdd)
-                    R = CSng((CDbl(Wdd) / 2 * m_ZoomFactorX - DX * m_ZoomFactorX * Wdd) / Wdd)
-                    T = CSng((CDbl(Hdd) / 2 * m_ZoomFactorX + DY * m_ZoomFactorX * Hdd) / Hdd)
-                    B = CSng((CDbl(-Hdd) / 2 * m_ZoomFactorX + DY * m_ZoomFactorX * Hdd) / Hdd)
+                    L = CSng((-Wdd / 2 * zoomX - DX * zoomX * Wdd) / Wdd)
+                    R = CSng((Wdd / 2 * zoomX - DX * zoomX * Wdd) / Wdd)
+                    T = CSng((Hdd / 2 * zoomX + DY * zoomX * Hdd) / Hdd)
+                    B = CSng((-Hdd / 2 * zoomX + DY * zoomX * Hdd) / Hdd)
                     T = CSng(T * Hdd / Wdd)
                     B = CSng(B * Hdd / Wdd)
                 End If
@@ -649,7 +648,7 @@ Public Class System
     Public Sub FormMouseWheel(ByVal sender As Object, ByVal e As MouseEventArgs, ByVal Factor As Single)
         Dim Xd As Double
         Dim Yd As Double
-        Dim fact As Double = CDbl(Factor)
+        Dim fact As Double = Factor
         If UsingPictureBox Then
             PerformZoomWheelIn3D(MainPicture, fact, e.X, e.Y)
             Xd = MainPicture.Width
@@ -759,7 +758,7 @@ Public Class System
         Graphics.D3D.SetProjectMatrix(Matrix2)
         ' The zoom scales by the box's share of the width: a 200-pixel box on an 800-pixel control
         ' at zoom 0.01 gives 0.0025. The offsets below are re-expressed in the new zoom.
-        m_ZoomFactor = CSng(CDbl(newW * zoomX / rTarget2.Width))
+        m_ZoomFactor = CSng(newW * zoomX / rTarget2.Width)
         Graphics.D3D.DX = CSng((xW * zoomX) / m_ZoomFactor)
         Graphics.D3D.DY = CSng((yW * zoomX) / m_ZoomFactor)
 
@@ -816,7 +815,7 @@ Public Class System
         B = CSng(-(newH) / 2 * zoomX + yW * rTarget2.Height * zoomX)
         Matrix2 = OrthoOffCenterRH(L, R, B, T, Configuration.ScreenNear, Configuration.ScreenDepth)
         Graphics.D3D.SetProjectMatrix(Matrix2)
-        m_ZoomFactor = CSng(CDbl(newW * zoomX / rTarget2.Width))
+        m_ZoomFactor = CSng(newW * zoomX / rTarget2.Width)
         Graphics.D3D.DX = CSng((xW * zoomX) / m_ZoomFactor)
         Graphics.D3D.DY = CSng((yW * zoomX) / m_ZoomFactor)
 
@@ -874,7 +873,7 @@ Public Class System
         Graphics.D3D.DX = CSng(Xa / rTarget2.Width)
         Graphics.D3D.DY = CSng(Ya / rTarget2.Height)
         ' A fact above 1 enlarges the visible area: zoom 0.01 with fact 1.1 becomes 0.011.
-        m_ZoomFactor = CSng(CDbl(newW * zoomX / rTarget2.Width))
+        m_ZoomFactor = CSng(newW * zoomX / rTarget2.Width)
         ' The offsets are re-expressed in the new zoom, so the decode in RecalculateMatrices
         ' rebuilds exactly the L, R, B and T set above.
         Graphics.D3D.DX = CSng((xr * zoomX) / m_ZoomFactor + (Xa / rTarget2.Width) / m_ZoomFactor)
@@ -956,7 +955,7 @@ Public Class System
             Xa = 0
             Ya = 0
             ' A zero aperture angle keeps the current zoom and centres the view.
-            If AperAngle / 2 * 3.141592653589793 / 180 = 0 Then
+            If AperAngle / 2 * PI / 180 = 0 Then
                 L = CSng((-Wd / 2 * zoomX - Xa * zoomX * Wd) / Wd)
                 R = CSng((Wd / 2 * zoomX - Xa * zoomX * Wd) / Wd)
                 T = CSng((Hd / 2 * zoomX + Ya * zoomX * Hd) / Hd)
@@ -972,32 +971,32 @@ Public Class System
                     ' triangles, that is, multiplied by ScreenNear divided by the camera-to-focus
                     ' distance.
                     Dim Com As Double = (ymax + ymin) / 2 / LookAtPointDis * Configuration.ScreenNear
-                    B = CSng(CDbl(-(ymax - ymin) / 2 / LookAtPointDis * Configuration.ScreenNear + Com))
-                    T = CSng(CDbl((ymax - ymin) / 2 / LookAtPointDis * Configuration.ScreenNear + Com))
+                    B = CSng(-(ymax - ymin) / 2 / LookAtPointDis * Configuration.ScreenNear + Com)
+                    T = CSng((ymax - ymin) / 2 / LookAtPointDis * Configuration.ScreenNear + Com)
                     ' xmaxper and xminper split the span by where zero falls in it. xmin -10 and
                     ' xmax 30 give 0.75 and -0.25, so R and L keep the box's place relative to the
                     ' view axis.
-                    Dim xmaxper As Double = CDbl(xmax / (xmax - xmin))
-                    Dim xminper As Double = CDbl(xmin / (xmax - xmin))
-                    R = CSng(CDbl((T - B) / Hd * Wd * xmaxper))
-                    L = CSng(CDbl((T - B) / Hd * Wd * xminper))
+                    Dim xmaxper As Double = xmax / (xmax - xmin)
+                    Dim xminper As Double = xmin / (xmax - xmin)
+                    R = CSng((T - B) / Hd * Wd * xmaxper)
+                    L = CSng((T - B) / Hd * Wd * xminper)
                     ' zoomX, Xa and Ya are chosen so the decode in RecalculateMatrices reproduces
                     ' this L, R, B and T: R - L equals zoomX, and the box centres come back
                     ' through the offsets. The other branch keeps the same rule with x as the
                     ' reference span.
-                    zoomX = CDbl(T - B) / Hd * Wd
-                    Ya = CDbl(Com) / (T - B)
+                    zoomX = (T - B) / Hd * Wd
+                    Ya = Com / (T - B)
                     Xa = -(L + R) / 2 / zoomX
                 Else
                     Dim Com As Double = (xmax + xmin) / 2 / LookAtPointDis * Configuration.ScreenNear
-                    L = CSng(CDbl(-(xmax - xmin) / 2 / LookAtPointDis * Configuration.ScreenNear + Com))
-                    R = CSng(CDbl((xmax - xmin) / 2 / LookAtPointDis * Configuration.ScreenNear + Com))
-                    Dim ymaxper As Double = CDbl(ymax / (ymax - ymin))
-                    Dim yminper As Double = CDbl(ymin / (ymax - ymin))
-                    T = CSng(CDbl((R - L) / Wd * Hd * ymaxper))
-                    B = CSng(CDbl((R - L) / Wd * Hd * yminper))
-                    zoomX = CDbl(R - L)
-                    Xa = -(CDbl(Com) / zoomX)
+                    L = CSng(-(xmax - xmin) / 2 / LookAtPointDis * Configuration.ScreenNear + Com)
+                    R = CSng((xmax - xmin) / 2 / LookAtPointDis * Configuration.ScreenNear + Com)
+                    Dim ymaxper As Double = ymax / (ymax - ymin)
+                    Dim yminper As Double = ymin / (ymax - ymin)
+                    T = CSng((R - L) / Wd * Hd * ymaxper)
+                    B = CSng((R - L) / Wd * Hd * yminper)
+                    zoomX = R - L
+                    Xa = -(Com / zoomX)
                     Ya = (B + T) / 2 / zoomX * Wd / Hd
                 End If
             End If
@@ -1096,36 +1095,36 @@ Public Class System
     End Function
     ''' <summary>
     ''' Reports the current view limits through the ByRef arguments. The Boolean result is never
-    ''' assigned, so it is always False. halfW and halfH hold the full width and height.
+    ''' assigned, so it is always False.
     ''' </summary>
     Public Function GetPresentLimits(ByVal rTarget2 As Control, ByRef Xmax As Double, ByRef Xmin As Double, ByRef Ymax As Double, ByRef Ymin As Double) As Boolean
 
         Dim zoomX, xW, yW As Single
 
-        Dim halfW As Single
-        Dim halfH As Single
+        Dim Wd As Single
+        Dim Hd As Single
         Dim L, R, T, B As Single
 
-        halfW = rTarget2.Width
-        halfH = rTarget2.Height
+        Wd = rTarget2.Width
+        Hd = rTarget2.Height
         zoomX = m_ZoomFactor
         xW = Graphics.D3D.DX
         yW = Graphics.D3D.DY
 
         If m_OrthoView = 0 AndAlso m_Perspective Then
-            L = (-halfW / 2 * zoomX - xW * rTarget2.Width * zoomX) / (rTarget2.Width)
-            R = (halfW / 2 * zoomX - xW * rTarget2.Width * zoomX) / (rTarget2.Width)
-            T = (halfH / 2 * zoomX + yW * rTarget2.Height * zoomX) / (rTarget2.Height)
-            B = (-halfH / 2 * zoomX + yW * rTarget2.Height * zoomX) / (rTarget2.Height)
+            L = (-Wd / 2 * zoomX - xW * rTarget2.Width * zoomX) / (rTarget2.Width)
+            R = (Wd / 2 * zoomX - xW * rTarget2.Width * zoomX) / (rTarget2.Width)
+            T = (Hd / 2 * zoomX + yW * rTarget2.Height * zoomX) / (rTarget2.Height)
+            B = (-Hd / 2 * zoomX + yW * rTarget2.Height * zoomX) / (rTarget2.Height)
             Xmin = L
             Xmax = R
             Ymin = B
             Ymax = T
         Else
-            L = -halfW / 2 * zoomX - xW * rTarget2.Width * zoomX
-            R = halfW / 2 * zoomX - xW * rTarget2.Width * zoomX
-            T = halfH / 2 * zoomX + yW * rTarget2.Height * zoomX
-            B = -halfH / 2 * zoomX + yW * rTarget2.Height * zoomX
+            L = -Wd / 2 * zoomX - xW * rTarget2.Width * zoomX
+            R = Wd / 2 * zoomX - xW * rTarget2.Width * zoomX
+            T = Hd / 2 * zoomX + yW * rTarget2.Height * zoomX
+            B = -Hd / 2 * zoomX + yW * rTarget2.Height * zoomX
             Xmin = L
             Xmax = R
             Ymin = B
@@ -1263,14 +1262,12 @@ Public Class System
         Dim FocusPnt As SharpDX.Vector3
         positionPnt = Graphics.Camera.GetPosition
         FocusPnt = Graphics.Camera.GetFocus
-        Dim DdX, DdY, Xp, Yp As Double
-        DdY = DY
-        DdX = DX
-        DistOfPandF = CDbl(Sqrt((positionPnt.X - FocusPnt.X) ^ 2 + (positionPnt.Y - FocusPnt.Y) ^ 2))
+        Dim Xp, Yp As Double
+        DistOfPandF = Sqrt((positionPnt.X - FocusPnt.X) ^ 2 + (positionPnt.Y - FocusPnt.Y) ^ 2)
         Xp = positionPnt.X
         Yp = positionPnt.Y
-        positionPnt.X = CSng(positionPnt.X - ((FocusPnt.X - positionPnt.X) / DistOfPandF * DdY) + (FocusPnt.Y - positionPnt.Y) / DistOfPandF * DdX)
-        positionPnt.Y = CSng(positionPnt.Y - ((FocusPnt.Y - positionPnt.Y) / DistOfPandF * DdY) - (FocusPnt.X - Xp) / DistOfPandF * DdX)
+        positionPnt.X = CSng(positionPnt.X - ((FocusPnt.X - positionPnt.X) / DistOfPandF * DY) + (FocusPnt.Y - positionPnt.Y) / DistOfPandF * DX)
+        positionPnt.Y = CSng(positionPnt.Y - ((FocusPnt.Y - positionPnt.Y) / DistOfPandF * DY) - (FocusPnt.X - Xp) / DistOfPandF * DX)
         ' The focus takes the same displacement as the camera.
         FocusPnt.X = CSng(FocusPnt.X + (positionPnt.X - Xp))
         FocusPnt.Y = CSng(FocusPnt.Y + (positionPnt.Y - Yp))
@@ -1278,14 +1275,13 @@ Public Class System
         Graphics.Camera.SetFocus(FocusPnt.X, FocusPnt.Y, FocusPnt.Z)
     End Function
     Friend Function MoveVertically(ByVal DY As Double) As Boolean
-        Dim DdZ, ZP As Double
+        Dim ZP As Double
         Dim positionPnt As SharpDX.Vector3
         Dim FocusPnt As SharpDX.Vector3
         positionPnt = Graphics.Camera.GetPosition
         FocusPnt = Graphics.Camera.GetFocus
-        DdZ = DY
         ZP = positionPnt.Z
-        positionPnt.Z = CSng(positionPnt.Z - DdZ)
+        positionPnt.Z = CSng(positionPnt.Z - DY)
         FocusPnt.Z = CSng(FocusPnt.Z + (positionPnt.Z - ZP))
         Graphics.Camera.SetPosition(positionPnt.X, positionPnt.Y, positionPnt.Z)
         Graphics.Camera.SetFocus(FocusPnt.X, FocusPnt.Y, FocusPnt.Z)
@@ -1303,9 +1299,9 @@ Public Class System
         Dim DistOfPandF As Double
         Dim PFTetaAngle As Double
         Dim VectorOfPtoF As SharpDX.Vector3
-        VectorOfPtoF.X = CSng(-(positionPnt.X - FocusPnt.X))
-        VectorOfPtoF.Y = CSng(-(positionPnt.Y - FocusPnt.Y))
-        DistOfPandF = CDbl(Sqrt((VectorOfPtoF.X) ^ 2 + (VectorOfPtoF.Y) ^ 2))
+        VectorOfPtoF.X = -(positionPnt.X - FocusPnt.X)
+        VectorOfPtoF.Y = -(positionPnt.Y - FocusPnt.Y)
+        DistOfPandF = Sqrt((VectorOfPtoF.X) ^ 2 + (VectorOfPtoF.Y) ^ 2)
         PFTetaAngle = CalCulateAngle2(VectorOfPtoF.X, VectorOfPtoF.Y)
         PFTetaAngle += DX
 
@@ -1553,7 +1549,7 @@ Public Class System
         KeyUp(e)
     End Sub
     Private Sub HandleResize(ByVal sender As Object, ByVal e As EventArgs)
-        Dim IC As FormWindowState = MainForm.WindowState
+        Dim state As FormWindowState = MainForm.WindowState
     End Sub
 
     Protected Overridable Sub KeyDown(ByVal e As KeyEventArgs)
