@@ -625,22 +625,15 @@ Public Class DX11
             Dim fieldOfView As Single
             Dim screenAspect As Single
 
-            Dim lProjectionMatrix As Matrix
             ' 0.785401976 is approximately pi/4 radians, a 45 degree vertical field of view.
             fieldOfView = 0.785401976F
             screenAspect = CSng(configuration.Width) / CSng(configuration.Height)
-            lProjectionMatrix = Matrix.PerspectiveFovRH(fieldOfView, screenAspect, configuration.ScreenNear, configuration.ScreenDepth)
+            ProjectionMatrix = Matrix.PerspectiveFovRH(fieldOfView, screenAspect, configuration.ScreenNear, configuration.ScreenDepth)
 
-            ProjectionMatrix = lProjectionMatrix
-
-            Dim lWorldMatrix As Matrix
-            lWorldMatrix = Matrix.Identity
-            WorldMatrix = lWorldMatrix
-            Dim lOrthoMatrix As Matrix
+            WorldMatrix = Matrix.Identity
             ' The near plane here is fixed at 1 rather than taken from ScreenNear, and one unit
             ' equals one pixel.
-            lOrthoMatrix = SharpDX.Matrix.OrthoRH(CSng(configuration.Width), CSng(configuration.Height), 1, configuration.ScreenDepth)
-            OrthoMatrix = lOrthoMatrix
+            OrthoMatrix = SharpDX.Matrix.OrthoRH(CSng(configuration.Width), CSng(configuration.Height), 1, configuration.ScreenDepth)
 
             'create second DepthStencilState for 2D rendering
             Dim stencilDesc1 As SharpDX.Direct3D11.DepthStencilStateDescription
@@ -911,7 +904,7 @@ Public Class DX11
             DeviceContext.Rasterizer.SetViewport(0.0F, 0.0F, CSng(configuration.Width), CSng(configuration.Height), 0.0F, 1.0F)
             '-----
             'create the projectionmatrix
-            ProjectionMatrix = Matrix.PerspectiveFovRH(0.7853982F, CSng(configuration.Width / configuration.Height), configuration.ScreenNear, configuration.ScreenDepth)
+            ProjectionMatrix = Matrix.PerspectiveFovRH(MathUtil.PiOverFour, CSng(configuration.Width / configuration.Height), configuration.ScreenNear, configuration.ScreenDepth)
 
             '-- set it to the 4X4 identity matrix
             WorldMatrix = Matrix.Identity  'This is not a geometric world but a single object
@@ -1196,7 +1189,7 @@ Public Class DX11
             DeviceContext.Rasterizer.SetViewport(0.0F, 0.0F, CSng(configuration.Width), CSng(configuration.Height), 0.0F, 1.0F)
             '-----
             'create the projectionmatrix
-            ProjectionMatrix = Matrix.PerspectiveFovRH(0.7853982F, CSng(configuration.Width / configuration.Height), configuration.ScreenNear, configuration.ScreenDepth)
+            ProjectionMatrix = Matrix.PerspectiveFovRH(MathUtil.PiOverFour, CSng(configuration.Width / configuration.Height), configuration.ScreenNear, configuration.ScreenDepth)
 
             '-- set it to the 4X4 identity matrix
             WorldMatrix = Matrix.Identity  'This is not a geometric world but a single object
@@ -1463,19 +1456,12 @@ Public Class DX11
             Dim fieldOfView As Single
             Dim screenAspect As Single
 
-            Dim lProjectionMatrix As Matrix
             fieldOfView = 0.785401976F
             screenAspect = CSng(configuration.Width) / CSng(configuration.Height)
-            lProjectionMatrix = Matrix.PerspectiveFovRH(fieldOfView, screenAspect, configuration.ScreenNear, configuration.ScreenDepth)
+            ProjectionMatrix = Matrix.PerspectiveFovRH(fieldOfView, screenAspect, configuration.ScreenNear, configuration.ScreenDepth)
 
-            ProjectionMatrix = lProjectionMatrix
-
-            Dim lWorldMatrix As Matrix
-            lWorldMatrix = Matrix.Identity
-            WorldMatrix = lWorldMatrix
-            Dim lOrthoMatrix As Matrix
-            lOrthoMatrix = SharpDX.Matrix.OrthoRH(CSng(configuration.Width), CSng(configuration.Height), 1, configuration.ScreenDepth)
-            OrthoMatrix = lOrthoMatrix
+            WorldMatrix = Matrix.Identity
+            OrthoMatrix = SharpDX.Matrix.OrthoRH(CSng(configuration.Width), CSng(configuration.Height), 1, configuration.ScreenDepth)
 
             'create second DepthStencilState for 2D rendering
             Dim stencilDesc1 As SharpDX.Direct3D11.DepthStencilStateDescription
@@ -1594,10 +1580,7 @@ Public Class DX11
     End Sub
 
     Public Sub BeginScene(ByVal red As Single, ByVal green As Single, ByVal blue As Single, ByVal alpha As Single)
-        Dim color As SharpDX.Color4
-        color = New SharpDX.Color4(red, green, blue, alpha)
-
-        BeginScene(color)
+        BeginScene(New SharpDX.Color4(red, green, blue, alpha))
     End Sub
     Public Sub BeginScene(ByVal color As SharpDX.Color4)
         ' Only depth is cleared, to 1.0, the farthest value, so with the Less test any fragment
