@@ -26,36 +26,36 @@ Public Class LightForm
     End Sub
 
     Private Sub TrackBar1_Scroll(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TrackBar1.Scroll
-        Dim max As Single
+        Dim level As Single
         ' The bar position maps back by dividing by 100, so values move in steps of 0.01; 46 gives
         ' 0.46.
-        max = TrackBar1.Value / 100
+        level = TrackBar1.Value / 100
 
-        SetAmbientLight(max, 1)
+        SetAmbientLight(level, 1)
     End Sub
 
     Private Sub TrackBar2_Scrol(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TrackBar2.Scroll
-        Dim max As Single
+        Dim level As Single
 
-        max = TrackBar2.Value / 100
+        level = TrackBar2.Value / 100
 
-        SetAmbientLight(max, 2)
+        SetAmbientLight(level, 2)
     End Sub
 
     Private Sub TrackBar3_Scroll(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TrackBar3.Scroll
-        Dim max As Single
+        Dim level As Single
 
-        max = TrackBar3.Value / 100
+        level = TrackBar3.Value / 100
 
-        SetAmbientLight(max, 3)
+        SetAmbientLight(level, 3)
     End Sub
 
     Private Sub TrackBar4_Scroll(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TrackBar4.Scroll
-        Dim max As Single
+        Dim level As Single
 
-        max = TrackBar4.Value / 100
+        level = TrackBar4.Value / 100
 
-        SetAmbientLight(max, 4)
+        SetAmbientLight(level, 4)
     End Sub
 
     ''' <summary>
@@ -104,27 +104,27 @@ Public Class LightForm
     End Sub
 
     Private Sub TrackBar7_Scrol(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TrackBar7.Scroll
-        Dim max As Single
+        Dim level As Single
 
-        max = TrackBar7.Value / 100
+        level = TrackBar7.Value / 100
 
-        SetLightDirection(max, 1)
+        SetLightDirection(level, 1)
     End Sub
 
     Private Sub TrackBar6_Scroll(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TrackBar6.Scroll
-        Dim max As Single
+        Dim level As Single
 
-        max = TrackBar6.Value / 100
+        level = TrackBar6.Value / 100
 
-        SetLightDirection(max, 2)
+        SetLightDirection(level, 2)
     End Sub
 
     Private Sub TrackBar5_Scroll(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TrackBar5.Scroll
-        Dim max As Single
+        Dim level As Single
 
-        max = TrackBar5.Value / 100
+        level = TrackBar5.Value / 100
 
-        SetLightDirection(max, 3)
+        SetLightDirection(level, 3)
     End Sub
 
     ''' <summary>
@@ -168,35 +168,35 @@ Public Class LightForm
     End Sub
 
     Private Sub TrackBar11_Scroll(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TrackBar11.Scroll
-        Dim max As Single
+        Dim level As Single
 
-        max = TrackBar11.Value / 100
+        level = TrackBar11.Value / 100
 
-        SetDiffuseLight(max, 1)
+        SetDiffuseLight(level, 1)
     End Sub
 
     Private Sub TrackBar10_Scrol(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TrackBar10.Scroll
-        Dim max As Single
+        Dim level As Single
 
-        max = TrackBar10.Value / 100
+        level = TrackBar10.Value / 100
 
-        SetDiffuseLight(max, 2)
+        SetDiffuseLight(level, 2)
     End Sub
 
     Private Sub TrackBar9_Scroll(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TrackBar9.Scroll
-        Dim max As Single
+        Dim level As Single
 
-        max = TrackBar9.Value / 100
+        level = TrackBar9.Value / 100
 
-        SetDiffuseLight(max, 3)
+        SetDiffuseLight(level, 3)
     End Sub
 
     Private Sub TrackBar8_Scroll(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TrackBar8.Scroll
-        Dim max As Single
+        Dim level As Single
 
-        max = TrackBar8.Value / 100
+        level = TrackBar8.Value / 100
 
-        SetDiffuseLight(max, 4)
+        SetDiffuseLight(level, 4)
     End Sub
 
     ''' <summary>
@@ -245,35 +245,35 @@ Public Class LightForm
     End Sub
 
     Private Sub TrackBar15_Scroll(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TrackBar15.Scroll
-        Dim max As Single
+        Dim level As Single
 
-        max = TrackBar15.Value / 100
+        level = TrackBar15.Value / 100
 
-        Call SetSpecularLight(max, 1)
+        Call SetSpecularLight(level, 1)
     End Sub
 
     Private Sub TrackBar14_Scrol(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TrackBar14.Scroll
-        Dim max As Single
+        Dim level As Single
 
-        max = TrackBar14.Value / 100
+        level = TrackBar14.Value / 100
 
-        Call SetSpecularLight(max, 2)
+        Call SetSpecularLight(level, 2)
     End Sub
 
     Private Sub TrackBar13_Scroll(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TrackBar13.Scroll
-        Dim max As Single
+        Dim level As Single
 
-        max = TrackBar13.Value / 100
+        level = TrackBar13.Value / 100
 
-        Call SetSpecularLight(max, 3)
+        Call SetSpecularLight(level, 3)
     End Sub
 
     Private Sub TrackBar12_Scroll(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TrackBar12.Scroll
-        Dim max As Single
+        Dim level As Single
 
-        max = TrackBar12.Value / 100
+        level = TrackBar12.Value / 100
 
-        Call SetSpecularLight(max, 4)
+        Call SetSpecularLight(level, 4)
     End Sub
 
     Private Function SetSpecularLight(ByVal Value As Single, ByVal index As Integer) As Boolean
@@ -301,20 +301,20 @@ Public Class LightForm
     End Function
 
     Private Sub txtSpecularPower_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtSpecularPower.TextChanged
-        Dim path As Single
+        Dim power As Single
 
         ' Empty text counts as power 0. Text that does not parse gets -1, so it is rejected below
         ' together with typed negative numbers.
         If txtSpecularPower.Text = "" Then
-            path = 0
+            power = 0
         Else
-            If Not Single.TryParse(txtSpecularPower.Text, path) Then path = -1
+            If Not Single.TryParse(txtSpecularPower.Text, power) Then power = -1
         End If
 
-        If (path >= 0) Then
-            Call sys.Graphics.Light.SetSpecularPower(path)
+        If (power >= 0) Then
+            Call sys.Graphics.Light.SetSpecularPower(power)
 
-            Call sys.Graphics.SpotLight.SetSpecularPower(path)
+            Call sys.Graphics.SpotLight.SetSpecularPower(power)
         Else
             ' Rejected input is replaced by the main light's current power. That assignment raises
             ' TextChanged again, which re-applies the same value to both lights. The number is
