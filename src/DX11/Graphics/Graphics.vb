@@ -1927,7 +1927,7 @@ Namespace DX11.Graphics
             If SnapText <> "" Then
                 ' Snap text is drawn at half scale, with SnapTextX and SnapTextY taken as screen
                 ' pixels. SnapTextZ plays no part.
-                Dim sdxPointer As SharpDX.Vector2
+                Dim sdxMeasurement As SharpDX.Vector2
                 Dim Tfactor As Integer = 255
                 clr = SnapTextClr
                 Tfactor = 255
@@ -1941,11 +1941,11 @@ Namespace DX11.Graphics
 
                 Dim inA1 As String = SnapText
 
-                sdxPointer = FontBatch.MeasureString(inA1)
+                sdxMeasurement = FontBatch.MeasureString(inA1)
                 Dim outY As Double = yR
                 ' Moves up by half the unscaled height of the text, not half of the half-scale
                 ' height actually drawn.
-                outY = outY - sdxPointer.Y * 0.5
+                outY = outY - sdxMeasurement.Y * 0.5
                 FontBatch.DrawString(inA1, CType(xR, Integer), CType(outY, Integer), sdxClr, 0.0F, 0.5F)
             End If
 
@@ -2005,16 +2005,16 @@ Namespace DX11.Graphics
                 Dim y2 As Double = DXTempTextData(7, i)
                 Dim AngleTfact As Single = DXTempTextData(9, i)
 
-                Dim sdxPointer As SharpDX.Vector2
+                Dim sdxMeasurement As SharpDX.Vector2
                 Dim aX As Single
                 Dim aY As Single
-                sdxPointer = FontBatch.MeasureString(inA1)
+                sdxMeasurement = FontBatch.MeasureString(inA1)
 
                 ' Half the scaled width is spread along X by the cosine, and half the scaled
                 ' height along Y by the sine, of the angle. At angle 0 a 100-pixel-wide string
                 ' starts 35 pixels left of the midpoint.
-                aX = CType(-0.7 * sdxPointer.X / 2 * Cos(AngleTfact), Single)
-                aY = CType(-0.7 * sdxPointer.Y / 2 * Sin(AngleTfact), Single)
+                aX = CType(-0.7 * sdxMeasurement.X / 2 * Cos(AngleTfact), Single)
+                aY = CType(-0.7 * sdxMeasurement.Y / 2 * Sin(AngleTfact), Single)
 
 
                 FontBatch.DrawString(inA1, CType((x1 + x2) / 2 + aX, Integer), CType((y1 + y2) / 2 + aY, Integer), sdxClr, AngleTfact, 0.7F)
@@ -2037,13 +2037,13 @@ Namespace DX11.Graphics
                 Dim y2 As Double = DXLegendTextData(7, i)
                 Dim AngleTfact As Single = DXLegendTextData(9, i)
 
-                Dim sdxPointer As SharpDX.Vector2
+                Dim sdxMeasurement As SharpDX.Vector2
 
                 Dim aX As Single
                 Dim aY As Single
-                sdxPointer = FontBatch.MeasureString(inA1)
-                aX = CType(-0.7 * sdxPointer.X / 2 * Cos(AngleTfact), Single)
-                aY = CType(-0.7 * sdxPointer.Y / 2 * Sin(AngleTfact), Single)
+                sdxMeasurement = FontBatch.MeasureString(inA1)
+                aX = CType(-0.7 * sdxMeasurement.X / 2 * Cos(AngleTfact), Single)
+                aY = CType(-0.7 * sdxMeasurement.Y / 2 * Sin(AngleTfact), Single)
 
                 FontBatch.DrawString(inA1, CType((x1 + x2) / 2 + aX, Integer), CType((y1 + y2) / 2 + aY, Integer), sdxClr, AngleTfact, 0.7F)
 
