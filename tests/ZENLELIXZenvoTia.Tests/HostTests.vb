@@ -3,7 +3,7 @@ Imports SharpDX
 Imports ZENLELIX.ZenvoTia.DX11.Graphics
 
 ''' <summary>
-''' The engine as a host program embeds it in a PictureBox (jobs 6 to 9 and 12 to 15).
+''' The engine as a host program embeds it in a PictureBox.
 ''' </summary>
 Public Class HostTests
 

@@ -3,7 +3,7 @@ Imports ZENLELIX.ZenvoTia.DX11.Graphics
 Imports ZENLELIX.ZenvoTia.DX11.System
 
 ''' <summary>
-''' The rules the jobs rest on: colours, text angles and queues, angles, model files and shader
+''' The rules the engine rests on: colours, text angles and queues, angles, model files and shader
 ''' files.
 ''' </summary>
 Public Class RuleTests

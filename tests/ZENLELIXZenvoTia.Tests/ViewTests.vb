@@ -1,7 +1,7 @@
 Imports SharpDX
 
 ''' <summary>
-''' View control and coordinates (jobs 10 and 11), and the orthographic and perspective branches
+''' View control and coordinates, and the orthographic and perspective branches
 ''' of the zoom functions.
 ''' </summary>
 Public Class ViewTests

@@ -2,7 +2,7 @@ Imports SharpDX
 Imports ZENLELIX.ZenvoTia.DX11.System
 
 ''' <summary>
-''' The viewer program: its start, its keys and its mouse (jobs 1 to 5).
+''' The viewer program: its start, its keys and its mouse.
 ''' </summary>
 Public Class ViewerTests
 
